@@ -1084,11 +1084,14 @@ Module ExportDataToTRCloudModule
                     If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
 
                 Case ExportDataDocumentTypeEnum.DRO
-                    docType = clsVariable.ConfigData.DocumentTypeForExportToDRO
-                Case ExportDataDocumentTypeEnum.Transfer
-                    docType = clsVariable.ConfigData.DocumentTypeForExportToTransfer
+                    isSuccess = ExportDRODataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText)
+                    If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
+                Case ExportDataDocumentTypeEnum.Transfer, ExportDataDocumentTypeEnum.ROTransfer
+                    isSuccess = ExportTransferOrROTransferDocumentDataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, exportForDocType, resultText)
+                    If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
                 Case ExportDataDocumentTypeEnum.TransferStock
-                    docType = "10" 'Transfer Stock
+                    isSuccess = ExportTransferStockDocumentDataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText)
+                    If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
                 Case Else
                     If ExportPODataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText) = False Then
                         resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText

@@ -224,7 +224,6 @@ Public Class TRCloudConfig_Data
                 tmpData.AccountFormula_ROTransfer = dtConfigSetting.Rows(0)("AccountFormula_ROTransfer")
 
             End If
-        End If
 
 
         ' Null approve statuses become "", which replaces the "yes" defaults.
@@ -257,6 +256,7 @@ Public Class TRCloudConfig_Data
         End If
 
         If dtConfigSetting.Columns.Contains("ExportDiscountToEachItem") Then tmpData.Sale_ExportDiscountToEachProduct = dtConfigSetting.Rows(0)("ExportDiscountToEachItem")
+        End If
 
         ' A format left empty, or still Nothing because no row was read, falls back to "0.##".
         ' Nothing equals "" in a VB string comparison. With "0.##", 12.5 shows as "12.5", 3 as "3"
