@@ -17,7 +17,7 @@ install_missing() {
 }
 
 build_all() {
-  for proj in tests/Tests.vbproj example/Example.vbproj; do
+  for proj in tests/Tests.vbproj example/Example.vbproj stubs/TRCloudService/TRCloudService.vbproj; do
     dotnet build "$ROOT/$proj" -nologo -v q
   done
 }
