@@ -715,7 +715,7 @@ Public Class ExportTRCloudSQL
                 orderGroupField = " SaleDate, ShopID, SaleYear, SaleMonth, SaleDay "
             Else
                 selectField = "ot.SaleDate, ot.ShopID, od.TransactionID, od.ComputerID"
-                groupField = "ot.SaleDate, ot.ShopID, od.TransactionID, od.ComputerID"
+                groupField = "ot.SaleDate, ot.ShopID, od.TransactionID, od.ComputerID "
                 orderGroupField = "ot.SaleDate, ot.ShopID, od.TransactionID, od.ComputerID "
             End If
 
