@@ -9,5 +9,6 @@ DATA="$(mktemp -d)"
 trap 'stop_db; rm -rf "$DATA"' EXIT
 start_db "$DATA/db" 3317
 export TRCLOUD_TEST_DB="$DB_CONN"
-mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
+PACKAGES="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')"
+mono "$PACKAGES/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
   tests/bin/Debug/net48/Tests.dll -parallel none

@@ -34,11 +34,15 @@ Public Class DocumentTests
         Using conn = OpenDb()
             Setting(conn, "ExportDataPOType", 1)
             Setting(conn, "AccountFormula_PO", "EXP")
-            AddDocument(conn, 1, 1, Day1, Flour)
+            AddDocument(conn, 1, 1, Day1, Flour, Sugar)
+            ' A VAT-inclusive unit price with a percent discount, and a fixed discount amount.
+            Exec(conn, "UPDATE DocDetail SET ProductTaxType = 2, ProductPricePerUnit = 107, ProductDiscount = 10 WHERE DocDetailID = 1")
+            Exec(conn, "UPDATE DocDetail SET ProductDiscountAmount = 5 WHERE DocDetailID = 2")
             Dim resultText As String = ""
             Assert.True(NewExporter(conn).ExportPOData_AllDay(Day1, Day1, Shop, resultText))
             Dim po = Payloads("po").Single()
-            Assert.Equal({"EXP", "2603/0001", "2026-03-05", "2026-03-05", "321"}, {po("type"), po("invoice_no"), po("due_date"), po("tax_date"), CStr(po("grand_total"))})
+            Assert.Equal({"EXP", "2603/0001", "2026-03-05", "2026-03-05", "428"}, {po("type"), po("invoice_no"), po("due_date"), po("tax_date"), CStr(po("grand_total"))})
+            Assert.Equal({"100", "32.1", "50", "5"}, {CStr(po("product")(0)("price")), po("product")(0)("discount"), CStr(po("product")(1)("price")), po("product")(1)("discount")})
             Assert.False(po.ContainsKey("document_number"))
             Assert.Equal(1, Marked(conn))
         End Using
