@@ -11,7 +11,7 @@ mkdir -p .example
 fresh=0; [ -d .example/db/mysql ] || fresh=1
 trap 'kill ${SERVICE_PID:-} 2>/dev/null || true; stop_db' EXIT
 start_db "$ROOT/.example/db" 3318
-[ "$fresh" = 1 ] && mariadb --socket="$DB_DIR/mysqld.sock" -uroot "$DB_NAME" < example/example_data.sql
+[ "$fresh" = 1 ] && db_sql "$DB_NAME" < example/example_data.sql
 mono stubs/TRCloudService/bin/Debug/net48/TRCloudService.exe 18932 C001 example-key example-head .example/payloads &
 SERVICE_PID=$!
 sleep 2

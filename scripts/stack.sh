@@ -40,15 +40,16 @@ start_db() {
     sleep 1
   done
   if [ "$fresh" = 1 ]; then
-    db_sql "CREATE DATABASE $DB_NAME; CREATE USER '$DB_USER'@'127.0.0.1' IDENTIFIED BY '$DB_PASS';
-            GRANT ALL ON $DB_NAME.* TO '$DB_USER'@'127.0.0.1';"
-    mariadb --socket="$DB_DIR/mysqld.sock" -uroot "$DB_NAME" < "$ROOT/stubs/pos_schema.sql"
-    mariadb --socket="$DB_DIR/mysqld.sock" -uroot "$DB_NAME" < "$ROOT/src/ExportDataToTRCloud_Schema.sql"
+    db_sql -e "CREATE DATABASE $DB_NAME; CREATE USER '$DB_USER'@'127.0.0.1' IDENTIFIED BY '$DB_PASS';
+               GRANT ALL ON $DB_NAME.* TO '$DB_USER'@'127.0.0.1';"
+    db_sql "$DB_NAME" < "$ROOT/stubs/pos_schema.sql"
+    db_sql "$DB_NAME" < "$ROOT/src/ExportDataToTRCloud_Schema.sql"
   fi
   DB_CONN="Server=127.0.0.1;Port=$DB_PORT;Database=$DB_NAME;Uid=$DB_USER;Pwd=$DB_PASS;SslMode=None;"
 }
 
-db_sql() { mariadb --socket="$DB_DIR/mysqld.sock" -uroot -e "$1" ${2:-}; }
+# db_sql ARGS...: the mariadb client as root on the server's socket.
+db_sql() { mariadb --socket="$DB_DIR/mysqld.sock" -uroot "$@"; }
 
 stop_db() {
   if [ -n "${DB_PID:-}" ]; then

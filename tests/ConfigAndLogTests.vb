@@ -23,7 +23,8 @@ Public Class ConfigAndLogTests
         For Each name In {"ApproveStatus_DRO", "ApproveStatus_Transfer", "ApproveStatus_ROTransfer"}
             dt.Columns.Add(name, GetType(String))
         Next
-        Assert.Equal({"", "", ""}, {TRCloudConfig_Data.NewExportConfigFromDataTable(dt).ApproveStatus_DRO, TRCloudConfig_Data.NewExportConfigFromDataTable(dt).ApproveStatus_Transfer, TRCloudConfig_Data.NewExportConfigFromDataTable(dt).ApproveStatus_ROTransfer})
+        c = TRCloudConfig_Data.NewExportConfigFromDataTable(dt)
+        Assert.Equal({"", "", ""}, {c.ApproveStatus_DRO, c.ApproveStatus_Transfer, c.ApproveStatus_ROTransfer})
     End Sub
 
     <Fact>

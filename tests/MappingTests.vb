@@ -3,12 +3,6 @@ Public Class MappingTests
         Return dt.Rows.Cast(Of DataRow).Select(Function(r) r(name).ToString()).ToArray()
     End Function
 
-    Private Shared Function SendSale(conn As MySqlConnection) As Dictionary(Of String, Object)
-        Dim resultText As String = ""
-        Assert.True(NewExporter(conn).ExportTransactionSaleData_OneTransaction(1, 1, resultText), resultText)
-        Return Payloads("sale").Last()
-    End Function
-
     <Fact>
     Public Sub AccountFormulasAreKeptAndCannotBeDeletedWhileMapped()
         Using conn = OpenDb()

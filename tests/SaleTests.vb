@@ -4,12 +4,6 @@ Public Class SaleTests
         Return CType(sale("product"), ArrayList).Cast(Of Dictionary(Of String, Object)).ToList()
     End Function
 
-    Private Shared Function Send(conn As MySqlConnection, transID As Integer) As Dictionary(Of String, Object)
-        Dim resultText As String = ""
-        Assert.True(NewExporter(conn).ExportTransactionSaleData_OneTransaction(transID, 1, resultText), resultText)
-        Return Payloads("sale").Last()
-    End Function
-
     <Fact>
     Public Sub OneReceiptArrivesWithVATPartsThatAddUpToThePayment()
         Using conn = OpenDb()
@@ -17,7 +11,7 @@ Public Class SaleTests
             AddOrder(conn, 1, 1, 100, 1, 107)
             AddOrder(conn, 1, 2, 101, 1, 53.5D)
             AddPay(conn, 1, 1, 1, 160.5D)
-            Dim sale = Send(conn, 1)
+            Dim sale = SendSale(conn)
             Assert.Equal({"2603/000001", "RC", "M001", "Ann  Lee", "Cash"}, {sale("invoice_no"), sale("company_format"), sale("customer")("title"), sale("customer")("name"), sale("invoice_note")})
             Assert.Equal({150D, 10.5D, 160.5D, 0D}, {CDec(sale("total")), CDec(sale("tax")), CDec(sale("grand_total")), CDec(sale("c9"))})
             Assert.Equal({"D10", "D11"}, Products(sale).Select(Function(p) CStr(p("id"))))
@@ -94,11 +88,11 @@ Public Class SaleTests
             AddSale(conn, 1, Day1, 192.6D)
             AddOrder(conn, 1, 1, 100, 2, 214, discount:=21.4D)
             AddPay(conn, 1, 1, 1, 192.6D)
-            Dim sale = Send(conn, 1)
+            Dim sale = SendSale(conn)
             Dim line = Products(sale).Single()
             Assert.Equal({"20", "12.6", "180", "0"}, {line("discount"), line("vat"), CDec(line("before")).ToString(), sale("discount")})
             Setting(conn, "ExportDiscountToEachItem", 0)
-            sale = Send(conn, 1)
+            sale = SendSale(conn)
             line = Products(sale).Single()
             Assert.Equal({"0", "14", "200", "20"}, {line("discount"), line("vat"), CDec(line("before")).ToString(), sale("discount")})
             Assert.Equal({180D, 12.6D, 192.6D}, {CDec(sale("total")), CDec(sale("tax")), CDec(sale("grand_total"))})
@@ -111,12 +105,12 @@ Public Class SaleTests
             AddSale(conn, 1, Day1, 117.7D)
             AddOrder(conn, 1, 1, 100, 1, 107, serviceCharge:=10.7D)
             AddPay(conn, 1, 1, 1, 117.7D)
-            Dim sale = Send(conn, 1)
+            Dim sale = SendSale(conn)
             Assert.Equal({10D, 110D, 7.7D, 117.7D}, {CDec(sale("c1")), CDec(sale("total")), CDec(sale("tax")), CDec(sale("grand_total"))})
             Assert.Single(Products(sale))
             Setting(conn, "ConvertServiceChargeToProduct", 1)
             Setting(conn, "ServiceChargeProductCode", "SC")
-            sale = Send(conn, 1)
+            sale = SendSale(conn)
             Dim line = Products(sale)(1)
             Assert.Equal({"SC", "0.7", "10", "10.7"}, {line("id"), line("vat"), CDec(line("before")).ToString(), CDec(line("amount")).ToString()})
             Assert.Equal({0D, 117.7D}, {CDec(sale("c1")), CDec(sale("grand_total"))})
@@ -134,7 +128,7 @@ Public Class SaleTests
             AddPay(conn, 1, 1, 1, 50)
             AddPay(conn, 1, 2, 2, 50)
             AddPay(conn, 1, 3, 3, 7.25D, isCalculateVAT:=0)
-            Dim sale = Send(conn, 1)
+            Dim sale = SendSale(conn)
             Assert.Equal({"CASHSALE", "Cash,VISA,Voucher"}, {sale("type"), sale("invoice_note")})
             Assert.Equal({50D, 3.27D, 7.25D, 0.47D, -0.25D, 0D}, {"c3", "c4", "c5", "c6", "c9", "c2"}.Select(Function(c) CDec(sale(c))))
         End Using

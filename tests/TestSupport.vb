@@ -126,6 +126,13 @@ Public Module TestSupport
         AddPay(conn, transID, 1, 1, 107)
     End Sub
 
+    ''' <summary>Sends sale 1 with ExportTransactionSaleData_OneTransaction and returns the payload that arrived.</summary>
+    Public Function SendSale(conn As MySqlConnection) As Dictionary(Of String, Object)
+        Dim resultText As String = ""
+        Assert.True(NewExporter(conn).ExportTransactionSaleData_OneTransaction(1, 1, resultText), resultText)
+        Return Payloads("sale").Last()
+    End Function
+
     Public Function Count(conn As MySqlConnection, table As String) As Integer
         Return CInt(Exec(conn, "SELECT COUNT(*) FROM " & table).Rows(0)(0))
     End Function
