@@ -1622,14 +1622,16 @@ Module ExportDataToTRCloudModule
                 ' In TotalSaleAmount rows, MappingAmountToUValue selects a C slot, and the value
                 ' added is SalePriceVAT plus ServiceChargeVAT. Any such row sets isUseUValue,
                 ' which turns off the payment VAT mapping below.
-                For j = 0 To dtOrderByDeptGrouping.Rows.Count - 1
-                    Select Case dtOrderByDeptGrouping.Rows(j).Item("MappingAmountType")
+                ' Only the department rows of this receipt or day, by the same filter as the payments.
+                aryDocDetailOrderData = dtOrderByDeptGrouping.Select(detailData_Sha_Name)
+                For j = 0 To aryDocDetailOrderData.Length - 1
+                    Select Case aryDocDetailOrderData(j).Item("MappingAmountType")
                         Case ExportSaleTotalProductAmountTypeEnum.NoOfCustomer
-                            UpdateValueToUValue(clsVariable, CInt(dtOrderByDeptGrouping.Rows(j).Item("MappingAmountToUValue")), CDec(dtOrderByDeptGrouping.Rows(j).Item("Amount")), saleData)
+                            UpdateValueToUValue(clsVariable, CInt(aryDocDetailOrderData(j).Item("MappingAmountToUValue")), CDec(aryDocDetailOrderData(j).Item("Amount")), saleData)
 
                         Case ExportSaleTotalProductAmountTypeEnum.TotalSaleAmount
-                            normalPrice = CDec(dtOrderByDeptGrouping.Rows(j).Item("SalePriceVAT") + dtOrderByDeptGrouping.Rows(j).Item("ServiceChargeVAT"))
-                            UpdateValueToCValue(clsVariable, CInt(dtOrderByDeptGrouping.Rows(j).Item("MappingAmountToUValue")), normalPrice, saleData)
+                            normalPrice = CDec(aryDocDetailOrderData(j).Item("SalePriceVAT") + aryDocDetailOrderData(j).Item("ServiceChargeVAT"))
+                            UpdateValueToCValue(clsVariable, CInt(aryDocDetailOrderData(j).Item("MappingAmountToUValue")), normalPrice, saleData)
 
                             isUseUValue = True
                     End Select

@@ -65,6 +65,23 @@ Public Class MappingTests
     End Sub
 
     <Fact>
+    Public Sub RangeExportGivesEachReceiptOnlyItsOwnDepartmentAmounts()
+        Using conn = OpenDb()
+            ExportTRCloudSQL.InsertProductDeptMapping(DB, conn, Nothing, Shop, 10, 2, POSExportDataToTRCloud.POSExportDataToTRCloud.DEPTMAPPINGAMOUNTTYPE_UVALUE)
+            AddSale(conn, 1, Day1, 214)
+            AddOrder(conn, 1, 1, 100, 2, 214)
+            AddPay(conn, 1, 1, 1, 214)
+            AddSale(conn, 2, Day1, 160.5D)
+            AddOrder(conn, 2, 1, 100, 1, 107)
+            AddOrder(conn, 2, 2, 101, 1, 53.5D)
+            AddPay(conn, 2, 1, 1, 160.5D)
+            Dim resultText As String = ""
+            Assert.True(NewExporter(conn).ExportTransactionSaleData_AllDay(Day1, Day1, Shop, resultText), resultText)
+            Assert.Equal({2D, 1D}, Payloads("sale").Select(Function(s) CDec(s("u2"))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShopSettingsGiveTheDepartmentAndTheOtherProductAndCustomerSlots()
         Using conn = OpenDb()
             ExportTRCloudSQL.AddUpdateTRCloudShopConfig(DB, conn, Shop, 0, "DEP1", 8, 3)
