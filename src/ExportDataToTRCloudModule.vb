@@ -2135,10 +2135,9 @@ Module ExportDataToTRCloudModule
         logText = "JSonString : " & Replace(jSonStringData, clsVariable.ConfigData.WS_PassKey, "********")
         WriteDataLogFile(clsVariable, logText, "")
 
-        strData = "json=" & jSonStringData
-        ' Only the ampersand is escaped here. Without this, an ampersand in a name or remark would
-        ' end the json field early and start a new form field.
-        strData = Replace(strData, "&", "%26")
+        ' The whole value is form-encoded, so an ampersand, plus or percent sign in a name or remark
+        ' reaches the service unchanged.
+        strData = "json=" & WebUtility.UrlEncode(jSonStringData)
 
         Try
             ' Network errors, timeouts and HTTP error status codes all come back as exceptions

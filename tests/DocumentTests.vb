@@ -30,6 +30,16 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub RemarkWithFormSignsArrivesUnchanged()
+        Using conn = OpenDb()
+            AddDocument(conn, 1, 1, Day1, Flour)
+            Exec(conn, "UPDATE Document SET Remark = 'milk+flour 10%25 off & more'")
+            Assert.True(NewExporter(conn).ExportPOData_OneDocument(1, Shop, ""))
+            Assert.Equal("milk+flour 10%25 off & more", Payloads("po").Single()("invoice_note"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PurchaseOrderAsExpenseCarriesTheFormulaAndDates()
         Using conn = OpenDb()
             Setting(conn, "ExportDataPOType", 1)
