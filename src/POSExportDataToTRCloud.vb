@@ -137,8 +137,8 @@ Public Class POSExportDataToTRCloud
     End Function
     ''' <summary>
     ''' transID and transComID are parallel arrays, and transComID must be at least as long as
-    ''' transID. Product cost is loaded once for the whole range. This cost query ends at toSaleDate
-    ''' itself, not the day after.
+    ''' transID. Product cost is loaded once for the whole range, up to the day after toSaleDate, so
+    ''' the whole of toSaleDate is covered.
     ''' </summary>
     Public Function ExportTransactionSaleData_MultipleTransactionInShop(ByVal shopID As Integer, transID() As Integer, ByVal transComID() As Integer, ByVal fromSaleDate As Date, ByVal toSaleDate As Date, ByRef resultText As String) As Boolean
         Dim dtProductCost As DataTable
@@ -146,7 +146,7 @@ Public Class POSExportDataToTRCloud
             Dim selectedMonth As Integer = toSaleDate.Month
             Dim selectedYear As Integer = toSaleDate.Year
 
-            dtProductCost = ExportTRCloudSQL.GetProductCost(clsVariable.POSDBUtil, clsVariable.POSConn, shopID, selectedMonth, selectedYear, pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(fromSaleDate), pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(toSaleDate))
+            dtProductCost = ExportTRCloudSQL.GetProductCost(clsVariable.POSDBUtil, clsVariable.POSConn, shopID, selectedMonth, selectedYear, pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(fromSaleDate), pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(toSaleDate.AddDays(1)))
         Else
             dtProductCost = New DataTable
         End If

@@ -73,6 +73,8 @@ Public Class SaleTests
             Assert.Equal("P100", product("id"))
             Assert.Equal(60D, CDec(product("cost")))
             Assert.Equal(0, Count(conn, "information_schema.TABLES WHERE TABLE_NAME = 'ProductCostForTRCloud'"))
+            Assert.True(exporter.ExportTransactionSaleData_MultipleTransactionInShop(Shop, {1}, {1}, Day1, Day1, resultText), resultText)
+            Assert.Equal(60D, CDec(Products(Payloads("sale").Last()).Single()("cost")))
 
             Setting(conn, "ExportSaleIncludeProductCost", 0)
             Setting(conn, "ExportSaleProductCostText", "N/A")
