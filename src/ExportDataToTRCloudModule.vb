@@ -1065,6 +1065,7 @@ Module ExportDataToTRCloudModule
         End If
 
         Dim isSuccess As Boolean = True
+        Dim result As Boolean = True
         Dim dtDocument, dtDocDetail As DataTable
         Dim i As Integer
         For i = 0 To dtDocNotSend.Rows.Count - 1
@@ -1098,8 +1099,10 @@ Module ExportDataToTRCloudModule
                         isSuccess = False
                     End If
             End Select
+            ' A failed document makes the whole call fail, even when a later one is sent.
+            If isSuccess = False Then result = False
         Next
-        Return isSuccess
+        Return result
 
     End Function
 
@@ -2108,8 +2111,8 @@ Module ExportDataToTRCloudModule
     ''' <summary>
     ''' Posts one JSON payload and parses the reply into trResult. It returns False only when the
     ''' HTTP call itself throws. Any reply, even one that is not JSON, returns True, so callers must
-    ''' also check trResult.success = 1 before marking a record as sent. resultText is cleared only
-    ''' on the True path.
+    ''' also check trResult.success = 1 before marking a record as sent. resultText is cleared on the
+    ''' True path; on the False path it and trResult.message hold the error's message.
     ''' </summary>
     Friend Function SendExportDataListToTRCloudWebService(ByVal clsVariable As ClassGlobalVariable, _
                                                           ByVal jSonStringData As String, _
@@ -2146,6 +2149,8 @@ Module ExportDataToTRCloudModule
         Catch ex As Exception
             result = ex.ToString
             WriteDataLogFile(clsVariable, result, "")
+            trResult.message = ex.Message
+            resultText = ex.Message
             Return False
         End Try
 
