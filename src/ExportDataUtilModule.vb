@@ -23,21 +23,22 @@ Module ExportDataUtilModule
         fileName = fileName + Now.ToString("ddMMyyyy", provider) + ".txt"
         fileName = path + seper + fileName
         Try
-            Dim fs As FileStream = New FileStream(fileName, FileMode.Append, FileAccess.Write, FileShare.Write)
-            Dim sr As New StreamWriter(fs)
+            ' Using closes the writer and the file on a failed write too.
+            Using fs As FileStream = New FileStream(fileName, FileMode.Append, FileAccess.Write, FileShare.Write)
+                Using sr As New StreamWriter(fs)
 
-            sr.WriteLine(Now.ToString("dd-MM-yyyy HH:mm:ss:fff", provider) + " : " + logHeader)
-            ' An empty detail writes only the header line. A whitespace-only detail writes the
-            ' separator line but no detail text.
-            If logDetail <> "" Then
-                If Trim(logDetail) <> "" Then
-                    sr.WriteLine(logDetail)
-                End If
-                sr.WriteLine("--------------------------------------------------------------------------------")
-            End If
+                    sr.WriteLine(Now.ToString("dd-MM-yyyy HH:mm:ss:fff", provider) + " : " + logHeader)
+                    ' An empty detail writes only the header line. A whitespace-only detail writes the
+                    ' separator line but no detail text.
+                    If logDetail <> "" Then
+                        If Trim(logDetail) <> "" Then
+                            sr.WriteLine(logDetail)
+                        End If
+                        sr.WriteLine("--------------------------------------------------------------------------------")
+                    End If
 
-            sr.Close()
-            fs.Close()
+                End Using
+            End Using
 
         Catch ex As Exception
             WriteDataLogFile = False
