@@ -25,17 +25,13 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportPODataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim productExcVATPrice, prodcutNetPrice, prodcutPricePerUnit, prodcutAmount As Decimal
-        Dim documentDate As DateTime
-        Dim dtResult As DataTable
-        Dim dataSha, dataSha_Name As String
+        Dim prodcutPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, jsonResult As String
+        Dim jsondData As String
         Dim poData As TRCloudPO_Data
         Dim productData As ProductDetail_Data
-        Dim aryData_Sha() As String
         Dim detailData_Sha_Name As String
         Dim poDocNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
@@ -230,17 +226,13 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportPOExpenseDataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim productExcVATPrice, prodcutNetPrice, prodcutPricePerUnit, prodcutAmount As Decimal
-        Dim documentDate As DateTime
-        Dim dtResult As DataTable
-        Dim dataSha, dataSha_Name As String
+        Dim prodcutPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, jsonResult As String
+        Dim jsondData As String
         Dim poData As TRCloudPOExpense_Data
         Dim productData As ProductDetail_Data
-        Dim aryData_Sha() As String
         Dim detailData_Sha_Name As String
         Dim poDocNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
@@ -446,17 +438,13 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportDRODataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim productExcVATPrice, prodcutNetPrice, prodcutPricePerUnit, prodcutAmount As Decimal
-        Dim documentDate As DateTime
-        Dim dtResult As DataTable
-        Dim dataSha, dataSha_Name As String
+        Dim prodcutPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, jsonResult As String
+        Dim jsondData As String
         Dim droData As TRCloudDRO_Data
         Dim productData As ProductDetail_Data
-        Dim aryData_Sha() As String
         Dim detailData_Sha_Name As String
         Dim droDocNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
@@ -623,17 +611,13 @@ Module ExportDataToTRCloudModule
         End If
 
         Dim i, j As Integer
-        Dim productExcVATPrice, prodcutNetPrice, prodcutPricePerUnit, prodcutAmount As Decimal
-        Dim documentDate As DateTime
-        Dim dtResult As DataTable
-        Dim dataSha, dataSha_Name As String
+        Dim prodcutPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, jsonResult As String
+        Dim jsondData As String
         Dim transferData As TRCloudTransfer_Data
         Dim productData As ProductDetail_Data
-        Dim aryData_Sha() As String
         Dim detailData_Sha_Name As String
         Dim docNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
@@ -822,17 +806,14 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportTransferStockDataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim productExcVATPrice, prodcutNetPrice, prodcutPricePerUnit, prodcutAmount As Decimal
+        Dim prodcutPricePerUnit As Decimal
         Dim documentDate As DateTime
-        Dim dtResult As DataTable
-        Dim dataSha, dataSha_Name As String
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, jsonResult As String
+        Dim jsondData As String
         Dim transferData As TRCloudTransferStock_Data
         Dim productData As ProductDetail_Data
-        Dim aryData_Sha() As String
         Dim detailData_Sha_Name As String
         Dim docNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
@@ -1205,18 +1186,14 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportTransactionDataToTRCloudProcess Start", "")
 
         Dim i, j, paytypeC As Integer
-        Dim productExcVATPrice, prodcutNetPrice, prodcutPricePerUnit, prodcutAmount As Decimal
-        Dim totalAmount, totalDiscount, totalPrice, totalServiceCharge, totalServiceChargeVAT, totalVAT, totalGrand, totalNet As Decimal
-        Dim strGroupProductBy As String
+        Dim prodcutPricePerUnit As Decimal
+        Dim totalAmount, totalPrice, totalServiceCharge, totalServiceChargeVAT, totalVAT, totalGrand, totalNet As Decimal
         Dim saleDate As DateTime
         Dim invoiceNumber As String
-        Dim dtResult As DataTable
-        Dim dataSha, dataSha_Name As String
         Dim normalPrice As Decimal
-        Dim discountAmountBeforeVAT, discountAmount, salePriceBeforeVat, serviceChargeBeforeVAT, serviceChargeVAT, totalVATBeforeSS_SC, saleAmountVAT As Decimal
-        Dim sumPaymentAmount, totalAllPaymentAmount, serviceChargeAmount, refundAmount, roundingAmount As Decimal
+        Dim discountAmount, salePriceBeforeVat, serviceChargeBeforeVAT, serviceChargeVAT, saleAmountVAT As Decimal
+        Dim sumPaymentAmount, roundingAmount As Decimal
         Dim isUseUValue As Boolean = False
-        Dim productCost As Decimal
         Dim noCustomerUValue As Integer
 
         Dim ciCulture As CultureInfo = CultureInfo.InvariantCulture
@@ -1229,7 +1206,6 @@ Module ExportDataToTRCloudModule
 
         Dim departmentCode As String = ""
         Dim departmentCodeFrom As Integer
-        Dim paymentChannelCUValue As Integer
         Dim otherProductCValue As Integer
 
         ' Without a shop config row, the department comes from company_format and the
@@ -1251,7 +1227,7 @@ Module ExportDataToTRCloudModule
         End If
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, jsonResult, taxOption As String
+        Dim jsondData, taxOption As String
         Dim saleData As TRCloudSale_Data
         Dim productData As ProductDetail_Data
         Dim aryDocDetailOrderData, aryDocDetailData As DataRow()
@@ -1747,10 +1723,7 @@ Module ExportDataToTRCloudModule
 
         Dim i As Integer
         Dim prodcutPricePerUnit, totalPrice, totalAmount, totalTaxAmount, totalNet, grandTotal, totalVat, totalNetPrice, taxAmount As Decimal
-        Dim refundDate As DateTime
         Dim invoiceNumber, originalInvoiceNumber As String
-        Dim dtResult As DataTable
-        Dim dataSha, dataSha_Name As String
         Dim isUseUValue As Boolean = False
 
         Dim dtMappingPayment As DataTable
