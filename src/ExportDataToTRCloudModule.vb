@@ -25,14 +25,14 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportPODataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim prodcutPricePerUnit As Decimal
+        Dim productPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData As String
+        Dim jsonData As String
         Dim poData As TRCloudPO_Data
         Dim productData As ProductDetail_Data
-        Dim detailData_Sha_Name As String
+        Dim detailText As String
         Dim poDocNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
         Dim taxOption As String = "ex"
@@ -48,8 +48,8 @@ Module ExportDataToTRCloudModule
                 poDocNumber = pRoMiSeUtil.GetDocumentHeader(CStr(dtDocument.Rows(i).Item("DocumentTypeHeader")), CInt(dtDocument.Rows(i).Item("DocumentYear")), CInt(dtDocument.Rows(i).Item("DocumentMonth")), CStr(dtDocument.Rows(i).Item("DocumentNumber")), clsVariable.POSDisplayYear)
 
                 poData = New TRCloudPO_Data
-                detailData_Sha_Name = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & poDocNumber
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & poDocNumber
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 poData.customer = SetVendorDetail(dtDocument, i)
                 ' customer and vendor both carry the vendor details.
@@ -63,8 +63,8 @@ Module ExportDataToTRCloudModule
                 ' Detail rows are matched by DocumentID and ShopID. A document with no lines is
                 ' still sent, with an empty product list and zero totals.
                 aryDocDetailData = dtDocDetail.Select("DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & " AND ShopID = " & dtDocument.Rows(i).Item("ShopID"))
-                detailData_Sha_Name = "DocDetail = " & aryDocDetailData.Count
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "DocDetail = " & aryDocDetailData.Count
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 For j = 0 To aryDocDetailData.Length - 1
                     productData = New ProductDetail_Data
@@ -92,7 +92,7 @@ Module ExportDataToTRCloudModule
 
                     Select Case aryDocDetailData(j).Item("ProductTaxType")
                         Case 2
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                             ' A zero VATPercent is replaced by 7 in the header row itself, so
                             ' later lines of the same document see 7 too.
                             If dtDocument.Rows(i).Item("VATPercent") = 0 Then dtDocument.Rows(i).Item("VATPercent") = 7
@@ -100,14 +100,14 @@ Module ExportDataToTRCloudModule
                             ' Unit prices of tax type 2 pass through
                             ' CalculateProductPriceExcludeVAT with the document VAT percent, and
                             ' other types are sent as stored. The payload's tax_option is "ex".
-                            prodcutPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(prodcutPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
+                            productPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(productPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
                         Case Else
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                     End Select
 
                     productData.id = CStr(aryDocDetailData(j).Item("MaterialCode"))
                     productData.product = CStr(aryDocDetailData(j).Item("MaterialName"))
-                    productData.price = CDec(Format(prodcutPricePerUnit, clsVariable.ConfigData.Format_Price))
+                    productData.price = CDec(Format(productPricePerUnit, clsVariable.ConfigData.Format_Price))
                     productData.quantity = CStr(aryDocDetailData(j).Item("ProductAmount"))
                     productData.discount = Format(discountAmount, clsVariable.ConfigData.Format_Price)
                     productData.vat = CStr(aryDocDetailData(j).Item("ProductTax"))
@@ -125,13 +125,13 @@ Module ExportDataToTRCloudModule
                     totalTaxAmount += CDec(aryDocDetailData(j).Item("ProductTax"))
                     totalGrandTotal += CDec(aryDocDetailData(j).Item("ProductNetPrice") + aryDocDetailData(j).Item("ProductTax"))
                 Next
-                detailData_Sha_Name = "Amount = " & _
+                detailText = "Amount = " & _
                                       Format(totalAmount, "0.##") & ", Discount = " & _
                                       Format(discountAmount, "0.00") & ", ProductNetPrice = " & _
                                       Format(totalNetPrice, "0.00") & ", Tax = " & _
                                       Format(totalTaxAmount, "0.00") & ", GrandTotal = " & _
                                       Format(totalGrandTotal, "0.00")
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 poData.dropbox = New List(Of String)
 
@@ -175,13 +175,13 @@ Module ExportDataToTRCloudModule
 
                 Dim formatCurrentDateTime As String = pRoMiSeUtil.FormatDateTimeForMySQL(currentDateTime)
 
-                jsondData = serializer.Serialize(poData)
+                jsonData = serializer.Serialize(poData)
                 Dim exportResult As New TRCloudResult_Data
-                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_PO, exportResult, resultText)
+                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_PO, exportResult, resultText)
 
                 '-- after save -> insert log and update export success transaction
-                detailData_Sha_Name = "Insert DocumentLog"
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Insert DocumentLog"
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 ' The log row is written for every document, including failed sends, with whatever
                 ' success and message the result holds.
@@ -226,14 +226,14 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportPOExpenseDataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim prodcutPricePerUnit As Decimal
+        Dim productPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData As String
+        Dim jsonData As String
         Dim poData As TRCloudPOExpense_Data
         Dim productData As ProductDetail_Data
-        Dim detailData_Sha_Name As String
+        Dim detailText As String
         Dim poDocNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
         Dim taxOption As String = "ex"
@@ -245,8 +245,8 @@ Module ExportDataToTRCloudModule
                 poDocNumber = pRoMiSeUtil.GetDocumentHeader(CStr(dtDocument.Rows(i).Item("DocumentTypeHeader")), CInt(dtDocument.Rows(i).Item("DocumentYear")), CInt(dtDocument.Rows(i).Item("DocumentMonth")), CStr(dtDocument.Rows(i).Item("DocumentNumber")), clsVariable.POSDisplayYear)
 
                 poData = New TRCloudPOExpense_Data
-                detailData_Sha_Name = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & poDocNumber
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & poDocNumber
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 poData.vendor = SetVendorDetail(dtDocument, i)
 
@@ -256,8 +256,8 @@ Module ExportDataToTRCloudModule
                 totalTaxAmount = 0
                 totalGrandTotal = 0
                 aryDocDetailData = dtDocDetail.Select("DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & " AND ShopID = " & dtDocument.Rows(i).Item("ShopID"))
-                detailData_Sha_Name = "DocDetail = " & aryDocDetailData.Count
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "DocDetail = " & aryDocDetailData.Count
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 For j = 0 To aryDocDetailData.Length - 1
                     productData = New ProductDetail_Data
@@ -280,17 +280,17 @@ Module ExportDataToTRCloudModule
 
                     Select Case aryDocDetailData(j).Item("ProductTaxType")
                         Case 2
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                             If dtDocument.Rows(i).Item("VATPercent") = 0 Then dtDocument.Rows(i).Item("VATPercent") = 7
 
-                            prodcutPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(prodcutPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
+                            productPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(productPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
                         Case Else
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                     End Select
 
                     productData.id = CStr(aryDocDetailData(j).Item("MaterialCode"))
                     productData.product = CStr(aryDocDetailData(j).Item("MaterialName"))
-                    productData.price = CDec(Format(prodcutPricePerUnit, clsVariable.ConfigData.Format_Price))
+                    productData.price = CDec(Format(productPricePerUnit, clsVariable.ConfigData.Format_Price))
                     productData.quantity = CStr(aryDocDetailData(j).Item("ProductAmount"))
                     productData.discount = Format(discountAmount, clsVariable.ConfigData.Format_Price)
                     productData.vat = CStr(aryDocDetailData(j).Item("ProductTax"))
@@ -306,13 +306,13 @@ Module ExportDataToTRCloudModule
                     totalTaxAmount += CDec(aryDocDetailData(j).Item("ProductTax"))
                     totalGrandTotal += CDec(aryDocDetailData(j).Item("ProductNetPrice") + aryDocDetailData(j).Item("ProductTax"))
                 Next
-                detailData_Sha_Name = "Amount = " & _
+                detailText = "Amount = " & _
                                       Format(totalAmount, "0.##") & ", Discount = " & _
                                       Format(discountAmount, "0.00") & ", ProductNetPrice = " & _
                                       Format(totalNetPrice, "0.00") & ", Tax = " & _
                                       Format(totalTaxAmount, "0.00") & ", GrandTotal = " & _
                                       Format(totalGrandTotal, "0.00")
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 poData.dropbox = New List(Of String)
 
@@ -361,13 +361,13 @@ Module ExportDataToTRCloudModule
 
                 Dim formatCurrentDateTime As String = pRoMiSeUtil.FormatDateTimeForMySQL(currentDateTime)
 
-                jsondData = serializer.Serialize(poData)
+                jsonData = serializer.Serialize(poData)
                 Dim exportResult As New TRCloudResult_Data
-                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_PO, exportResult, resultText)
+                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_PO, exportResult, resultText)
 
                 '-- after save -> insert log and update export success transaction
-                detailData_Sha_Name = "Insert DocumentLog"
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Insert DocumentLog"
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 ExportTRCloudSQL.InsertExportDocumentLog(clsVariable.POSDBUtil, _
                                                          clsVariable.POSConn, _
@@ -438,14 +438,14 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportDRODataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim prodcutPricePerUnit As Decimal
+        Dim productPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData As String
+        Dim jsonData As String
         Dim droData As TRCloudDRO_Data
         Dim productData As ProductDetail_Data
-        Dim detailData_Sha_Name As String
+        Dim detailText As String
         Dim droDocNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
         Dim taxOption As String = "ex"
@@ -457,8 +457,8 @@ Module ExportDataToTRCloudModule
                 droDocNumber = pRoMiSeUtil.GetDocumentHeader(CStr(dtDocument.Rows(i).Item("DocumentTypeHeader")), CInt(dtDocument.Rows(i).Item("DocumentYear")), CInt(dtDocument.Rows(i).Item("DocumentMonth")), CStr(dtDocument.Rows(i).Item("DocumentNumber")), clsVariable.POSDisplayYear)
 
                 droData = New TRCloudDRO_Data
-                detailData_Sha_Name = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & droDocNumber
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & droDocNumber
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 If IsDBNull(dtDocument.Rows(i).Item("VendorCode")) Then dtDocument.Rows(i).Item("VendorCode") = ""
                 If IsDBNull(dtDocument.Rows(i).Item("VendorName")) Then dtDocument.Rows(i).Item("VendorName") = ""
@@ -471,8 +471,8 @@ Module ExportDataToTRCloudModule
                 totalTaxAmount = 0
                 totalGrandTotal = 0
                 aryDocDetailData = dtDocDetail.Select("DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & " AND ShopID = " & dtDocument.Rows(i).Item("ShopID"))
-                detailData_Sha_Name = "DocDetail = " & aryDocDetailData.Count
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "DocDetail = " & aryDocDetailData.Count
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 For j = 0 To aryDocDetailData.Length - 1
                     productData = New ProductDetail_Data
@@ -495,12 +495,12 @@ Module ExportDataToTRCloudModule
 
                     Select Case aryDocDetailData(j).Item("ProductTaxType")
                         Case 2
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                             If dtDocument.Rows(i).Item("VATPercent") = 0 Then dtDocument.Rows(i).Item("VATPercent") = 7
 
-                            prodcutPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(prodcutPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
+                            productPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(productPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
                         Case Else
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                     End Select
 
                     productData.id = CStr(aryDocDetailData(j).Item("MaterialCode"))
@@ -519,13 +519,13 @@ Module ExportDataToTRCloudModule
                     totalTaxAmount += CDec(aryDocDetailData(j).Item("ProductTax"))
                     totalGrandTotal += CDec(aryDocDetailData(j).Item("ProductNetPrice") + aryDocDetailData(j).Item("ProductTax"))
                 Next
-                detailData_Sha_Name = "Amount = " & _
+                detailText = "Amount = " & _
                                       Format(totalAmount, "0.##") & ", Discount = " & _
                                       Format(discountAmount, "0.00") & ", ProductNetPrice = " & _
                                       Format(totalNetPrice, "0.00") & ", Tax = " & _
                                       Format(totalTaxAmount, "0.00") & ", GrandTotal = " & _
                                       Format(totalGrandTotal, "0.00")
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 droData.dropbox = New List(Of String)
 
@@ -559,14 +559,14 @@ Module ExportDataToTRCloudModule
 
                 Dim formatCurrentDateTime As String = pRoMiSeUtil.FormatDateTimeForMySQL(currentDateTime)
 
-                jsondData = serializer.Serialize(droData)
+                jsonData = serializer.Serialize(droData)
                 Dim exportResult As New TRCloudResult_Data
-                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_DRO, exportResult, resultText)
+                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_DRO, exportResult, resultText)
 
 
                 '-- after save -> insert log and update export success transaction
-                detailData_Sha_Name = "Insert DocumentLog"
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Insert DocumentLog"
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 ExportTRCloudSQL.InsertExportDocumentLog(clsVariable.POSDBUtil, _
                                                          clsVariable.POSConn, _
@@ -611,14 +611,14 @@ Module ExportDataToTRCloudModule
         End If
 
         Dim i, j As Integer
-        Dim prodcutPricePerUnit As Decimal
+        Dim productPricePerUnit As Decimal
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData As String
+        Dim jsonData As String
         Dim transferData As TRCloudTransfer_Data
         Dim productData As ProductDetail_Data
-        Dim detailData_Sha_Name As String
+        Dim detailText As String
         Dim docNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
         Dim taxOption As String = "ex"
@@ -630,8 +630,8 @@ Module ExportDataToTRCloudModule
                 docNumber = pRoMiSeUtil.GetDocumentHeader(CStr(dtDocument.Rows(i).Item("DocumentTypeHeader")), CInt(dtDocument.Rows(i).Item("DocumentYear")), CInt(dtDocument.Rows(i).Item("DocumentMonth")), CStr(dtDocument.Rows(i).Item("DocumentNumber")), clsVariable.POSDisplayYear)
 
                 transferData = New TRCloudTransfer_Data
-                detailData_Sha_Name = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & docNumber
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & docNumber
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 If IsDBNull(dtDocument.Rows(i).Item("VendorCode")) Then dtDocument.Rows(i).Item("VendorCode") = ""
                 If IsDBNull(dtDocument.Rows(i).Item("VendorName")) Then dtDocument.Rows(i).Item("VendorName") = ""
@@ -644,8 +644,8 @@ Module ExportDataToTRCloudModule
                 totalTaxAmount = 0
                 totalGrandTotal = 0
                 aryDocDetailData = dtDocDetail.Select("DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & " AND ShopID = " & dtDocument.Rows(i).Item("ShopID"))
-                detailData_Sha_Name = "DocDetail = " & aryDocDetailData.Count
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "DocDetail = " & aryDocDetailData.Count
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 For j = 0 To aryDocDetailData.Length - 1
                     productData = New ProductDetail_Data
@@ -668,12 +668,12 @@ Module ExportDataToTRCloudModule
 
                     Select Case aryDocDetailData(j).Item("ProductTaxType")
                         Case 2
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                             If dtDocument.Rows(i).Item("VATPercent") = 0 Then dtDocument.Rows(i).Item("VATPercent") = 7
 
-                            prodcutPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(prodcutPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
+                            productPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(productPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
                         Case Else
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                     End Select
 
                     productData.id = CStr(aryDocDetailData(j).Item("MaterialCode"))
@@ -693,13 +693,13 @@ Module ExportDataToTRCloudModule
                     totalTaxAmount += CDec(aryDocDetailData(j).Item("ProductTax"))
                     totalGrandTotal += CDec(aryDocDetailData(j).Item("ProductNetPrice") + aryDocDetailData(j).Item("ProductTax"))
                 Next
-                detailData_Sha_Name = "Amount = " & _
+                detailText = "Amount = " & _
                                       Format(totalAmount, "0.##") & ", Discount = " & _
                                       Format(discountAmount, "0.00") & ", ProductNetPrice = " & _
                                       Format(totalNetPrice, "0.00") & ", Tax = " & _
                                       Format(totalTaxAmount, "0.00") & ", GrandTotal = " & _
                                       Format(totalGrandTotal, "0.00")
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 transferData.dropbox = New List(Of String)
 
@@ -746,18 +746,18 @@ Module ExportDataToTRCloudModule
 
                 Dim formatCurrentDateTime As String = pRoMiSeUtil.FormatDateTimeForMySQL(currentDateTime)
 
-                jsondData = serializer.Serialize(transferData)
+                jsonData = serializer.Serialize(transferData)
                 Dim exportResult As New TRCloudResult_Data
                 Dim isSendComplete As Boolean
                 If exportDocType = ExportDataDocumentTypeEnum.Transfer Then
-                    isSendComplete = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_Transfer, exportResult, resultText)
+                    isSendComplete = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_Transfer, exportResult, resultText)
                 Else
-                    isSendComplete = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_ROTransfer, exportResult, resultText)
+                    isSendComplete = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_ROTransfer, exportResult, resultText)
                 End If
 
                 '-- after save -> insert log and update export success transaction
-                detailData_Sha_Name = "Insert DocumentLog"
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Insert DocumentLog"
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 ExportTRCloudSQL.InsertExportDocumentLog(clsVariable.POSDBUtil, _
                                                          clsVariable.POSConn, _
@@ -806,15 +806,15 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportTransferStockDataToTRCloudProcess Start", "")
 
         Dim i, j As Integer
-        Dim prodcutPricePerUnit As Decimal
+        Dim productPricePerUnit As Decimal
         Dim documentDate As DateTime
         Dim discountAmount As Decimal
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData As String
+        Dim jsonData As String
         Dim transferData As TRCloudTransferStock_Data
         Dim productData As ProductDetail_Data
-        Dim detailData_Sha_Name As String
+        Dim detailText As String
         Dim docNumber As String = ""
         Dim totalAmount, totalDiscountAmount, totalNetPrice, totalTaxAmount, totalGrandTotal As Decimal
         Dim taxOption As String = "ex"
@@ -826,8 +826,8 @@ Module ExportDataToTRCloudModule
                 docNumber = pRoMiSeUtil.GetDocumentHeader(CStr(dtDocument.Rows(i).Item("DocumentTypeHeader")), CInt(dtDocument.Rows(i).Item("DocumentYear")), CInt(dtDocument.Rows(i).Item("DocumentMonth")), CStr(dtDocument.Rows(i).Item("DocumentNumber")), clsVariable.POSDisplayYear)
 
                 transferData = New TRCloudTransferStock_Data
-                detailData_Sha_Name = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & docNumber
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Create Data For DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & ", ShopID = " & dtDocument.Rows(i).Item("ShopID") & ", DocumentNumber = " & docNumber
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 ' The payload date and every line's last_movement are one day before the document
                 ' date. For example, a document on day 5 is sent as day 4, and one on the first of
@@ -841,8 +841,8 @@ Module ExportDataToTRCloudModule
                 totalTaxAmount = 0
                 totalGrandTotal = 0
                 aryDocDetailData = dtDocDetail.Select("DocumentID = " & dtDocument.Rows(i).Item("DocumentID") & " AND ShopID = " & dtDocument.Rows(i).Item("ShopID"))
-                detailData_Sha_Name = "DocDetail = " & aryDocDetailData.Count
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "DocDetail = " & aryDocDetailData.Count
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 For j = 0 To aryDocDetailData.Length - 1
                     productData = New ProductDetail_Data
@@ -865,12 +865,12 @@ Module ExportDataToTRCloudModule
 
                     Select Case aryDocDetailData(j).Item("ProductTaxType")
                         Case 2
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                             If dtDocument.Rows(i).Item("VATPercent") = 0 Then dtDocument.Rows(i).Item("VATPercent") = 7
 
-                            prodcutPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(prodcutPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
+                            productPricePerUnit = pRoMiSeUtil.CalculateProductPriceExcludeVAT(productPricePerUnit, CDec(dtDocument.Rows(i).Item("VATPercent")))
                         Case Else
-                            prodcutPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
+                            productPricePerUnit = CDec(aryDocDetailData(j).Item("ProductPricePerUnit"))
                     End Select
 
                     productData.id = CStr(aryDocDetailData(j).Item("MaterialCode"))
@@ -887,13 +887,13 @@ Module ExportDataToTRCloudModule
                     totalTaxAmount += CDec(aryDocDetailData(j).Item("ProductTax"))
                     totalGrandTotal += CDec(aryDocDetailData(j).Item("ProductNetPrice") + aryDocDetailData(j).Item("ProductTax"))
                 Next
-                detailData_Sha_Name = "Amount = " & _
+                detailText = "Amount = " & _
                                       Format(totalAmount, "0.##") & ", Discount = " & _
                                       Format(discountAmount, "0.00") & ", ProductNetPrice = " & _
                                       Format(totalNetPrice, "0.00") & ", Tax = " & _
                                       Format(totalTaxAmount, "0.00") & ", GrandTotal = " & _
                                       Format(totalGrandTotal, "0.00")
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 If IsDBNull(dtDocument.Rows(i).Item("Remark")) Then dtDocument.Rows(i).Item("Remark") = ""
                 If IsDBNull(dtDocument.Rows(i).Item("InvoiceRef")) Then dtDocument.Rows(i).Item("InvoiceRef") = ""
@@ -909,13 +909,13 @@ Module ExportDataToTRCloudModule
                 Dim formatCurrentDateTime As String = pRoMiSeUtil.FormatDateTimeForMySQL(currentDateTime)
 
 
-                jsondData = serializer.Serialize(transferData)
+                jsonData = serializer.Serialize(transferData)
                 Dim exportResult As New TRCloudResult_Data
-                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_TransferStock, exportResult, resultText)
+                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_TransferStock, exportResult, resultText)
 
                 '-- after save -> insert log and update export success transaction
-                detailData_Sha_Name = "Insert DocumentLog"
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Insert DocumentLog"
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 ExportTRCloudSQL.InsertExportDocumentLog(clsVariable.POSDBUtil, _
                                                          clsVariable.POSConn, _
@@ -1186,11 +1186,11 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportTransactionDataToTRCloudProcess Start", "")
 
         Dim i, j, paytypeC As Integer
-        Dim prodcutPricePerUnit As Decimal
+        Dim productPricePerUnit As Decimal
         Dim totalAmount, totalPrice, totalServiceCharge, totalServiceChargeVAT, totalVAT, totalGrand, totalNet As Decimal
         Dim saleDate As DateTime
         Dim invoiceNumber As String
-        Dim normalPrice As Decimal
+        Dim vatAmount As Decimal
         Dim discountAmount, salePriceBeforeVat, serviceChargeBeforeVAT, serviceChargeVAT, saleAmountVAT As Decimal
         Dim sumPaymentAmount, roundingAmount As Decimal
         Dim isUseUValue As Boolean = False
@@ -1227,13 +1227,13 @@ Module ExportDataToTRCloudModule
         End If
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, taxOption As String
+        Dim jsonData, taxOption As String
         Dim saleData As TRCloudSale_Data
         Dim productData As ProductDetail_Data
         Dim aryDocDetailOrderData, aryDocDetailData As DataRow()
-        Dim detailData_Sha_Name As String
+        Dim detailText As String
         Dim exportResult As TRCloudResult_Data
-        Dim reMarkDataArray As String
+        Dim paymentNames As String
         Dim isSendComplete As Boolean
 
         taxOption = "ex"
@@ -1259,11 +1259,11 @@ Module ExportDataToTRCloudModule
                 saleData = New TRCloudSale_Data
                 If clsVariable.ConfigData.Sale_Export1TransactionPerDay = 1 Then 'Group By All Day
                     saleDate = CDate(dtTransData.Rows(i).Item("SaleDate"))
-                    detailData_Sha_Name = "Create Data For ShopID = " & shopID & ", SaleDate = " & saleDate.ToString("dd/MM/yyyy", ciCulture)
+                    detailText = "Create Data For ShopID = " & shopID & ", SaleDate = " & saleDate.ToString("dd/MM/yyyy", ciCulture)
                 Else 'One Transaction is 1 PST
-                    detailData_Sha_Name = "Create Data For TransactionID = " & dtTransData.Rows(i).Item("TransactionID") & ", ComputerID = " & dtTransData.Rows(i).Item("ComputerID") & ", ReceiptNo = " & invoiceNumber
+                    detailText = "Create Data For TransactionID = " & dtTransData.Rows(i).Item("TransactionID") & ", ComputerID = " & dtTransData.Rows(i).Item("ComputerID") & ", ReceiptNo = " & invoiceNumber
                 End If
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 If clsVariable.ConfigData.Sale_Export1TransactionPerDay = 1 Then 'Group By All Day
                     saleData.customer.title = ""
@@ -1298,19 +1298,19 @@ Module ExportDataToTRCloudModule
                     ' The filter is rebuilt on every pass because the log text below overwrites
                     ' the same variable.
                     If clsVariable.ConfigData.Sale_Export1TransactionPerDay = 1 Then 'Group By All Day
-                        detailData_Sha_Name = "SaleYear = " & dtTransData.Rows(i).Item("SaleYear") & " AND SaleMonth = " & dtTransData.Rows(i).Item("SaleMonth") & " AND SaleDay = " & dtTransData.Rows(i).Item("SaleDay")
+                        detailText = "SaleYear = " & dtTransData.Rows(i).Item("SaleYear") & " AND SaleMonth = " & dtTransData.Rows(i).Item("SaleMonth") & " AND SaleDay = " & dtTransData.Rows(i).Item("SaleDay")
                     Else 'One Transaction is 1 PST
-                        detailData_Sha_Name = "TransactionID = " & dtTransData.Rows(i).Item("TransactionID") & " AND ComputerID = " & dtTransData.Rows(i).Item("ComputerID")
+                        detailText = "TransactionID = " & dtTransData.Rows(i).Item("TransactionID") & " AND ComputerID = " & dtTransData.Rows(i).Item("ComputerID")
                     End If
 
                     If j = 0 Then
-                        aryDocDetailOrderData = dtOrderData.Select(detailData_Sha_Name)
-                        detailData_Sha_Name = "OrderData = " & aryDocDetailOrderData.Count
-                        WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                        aryDocDetailOrderData = dtOrderData.Select(detailText)
+                        detailText = "OrderData = " & aryDocDetailOrderData.Count
+                        WriteDataLogFile(clsVariable, detailText, "")
                     Else
-                        aryDocDetailOrderData = dtOtherProduct.Select(detailData_Sha_Name)
-                        detailData_Sha_Name = "OrderData (Other Product) = " & aryDocDetailOrderData.Count
-                        WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                        aryDocDetailOrderData = dtOtherProduct.Select(detailText)
+                        detailText = "OrderData (Other Product) = " & aryDocDetailOrderData.Count
+                        WriteDataLogFile(clsVariable, detailText, "")
                     End If
 
                     For Each row As DataRow In aryDocDetailOrderData
@@ -1334,14 +1334,14 @@ Module ExportDataToTRCloudModule
                         productData.product = CStr(row.Item("ProductName"))
                         ' A zero quantity would divide by zero, so it gets a unit price of 0.
                         If row.Item("Amount") = 0 Then
-                            prodcutPricePerUnit = 0
+                            productPricePerUnit = 0
                         Else
                             ' Abs keeps the unit price positive while quantity keeps its sign.
                             ' Example: a before-VAT total of -300 over 3 units gives a price of
                             ' 100.
-                            prodcutPricePerUnit = CDec(Math.Abs(row.Item("TotalRetailPriceBeforeVAT") / row.Item("Amount")))
+                            productPricePerUnit = CDec(Math.Abs(row.Item("TotalRetailPriceBeforeVAT") / row.Item("Amount")))
                         End If
-                        productData.price = CDec(Format(prodcutPricePerUnit, clsVariable.ConfigData.Format_Price))
+                        productData.price = CDec(Format(productPricePerUnit, clsVariable.ConfigData.Format_Price))
                         productData.quantity = CStr(row.Item("Amount"))
                         ' With NotExportDiscount, lines carry the retail price before discount and
                         ' the summed discount goes on the header. Otherwise each line carries its
@@ -1416,31 +1416,31 @@ Module ExportDataToTRCloudModule
                     saleData.product.Add(productData)
                 End If
 
-                detailData_Sha_Name = "Amount = " & _
+                detailText = "Amount = " & _
                                       Format(totalAmount, "0.##") & ", Discount = " & _
                                       Format(discountAmount, "0.00") & ", SalePrice = " & _
                                       Format(salePriceBeforeVat, "0.00") & ", ServiceCharge = " & _
                                       Format(serviceChargeBeforeVAT, "0.00") & ", VAT = " & _
                                       Format(saleAmountVAT, "0.00") & ", GrandTotal = " & _
                                       Format(totalNet, "0.00")
-                If clsVariable.ConfigData.ServiceChargeAsProduct = ExportServiceChargeAsProductEnum.ServiceChargeAsProduct Then detailData_Sha_Name &= ", ServiceCharge as Product "
+                If clsVariable.ConfigData.ServiceChargeAsProduct = ExportServiceChargeAsProductEnum.ServiceChargeAsProduct Then detailText &= ", ServiceCharge as Product "
 
 
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 saleData.dropbox = New List(Of String)
 
-                ' This filter string stays in detailData_Sha_Name until the other-product select
+                ' This filter string stays in detailText until the other-product select
                 ' further down, which reuses it. Assigning anything else to the variable in
                 ' between would change that select.
                 If clsVariable.ConfigData.Sale_Export1TransactionPerDay = 1 Then 'Group By All Day
-                    detailData_Sha_Name = "SaleYear = " & dtTransData.Rows(i).Item("SaleYear") & " AND SaleMonth = " & dtTransData.Rows(i).Item("SaleMonth") & " AND SaleDay = " & dtTransData.Rows(i).Item("SaleDay")
+                    detailText = "SaleYear = " & dtTransData.Rows(i).Item("SaleYear") & " AND SaleMonth = " & dtTransData.Rows(i).Item("SaleMonth") & " AND SaleDay = " & dtTransData.Rows(i).Item("SaleDay")
                 Else 'One Transaction is 1 PST
-                    detailData_Sha_Name = "TransactionID = " & dtTransData.Rows(i).Item("TransactionID") & " AND ComputerID = " & dtTransData.Rows(i).Item("ComputerID")
+                    detailText = "TransactionID = " & dtTransData.Rows(i).Item("TransactionID") & " AND ComputerID = " & dtTransData.Rows(i).Item("ComputerID")
                 End If
                 ' The account formula comes from the mapping of the first payment row only. No
                 ' payment row, no mapping or a null formula all send an empty type.
-                aryDocDetailData = dtPayDetail.Select(detailData_Sha_Name) 'select for get account formula
+                aryDocDetailData = dtPayDetail.Select(detailText) 'select for get account formula
                 If aryDocDetailData.Length = 0 Then
                     saleData.type = ""
                 Else
@@ -1512,7 +1512,7 @@ Module ExportDataToTRCloudModule
                 End If
 
                 '-- Add sum payment amount to payment detail ------------------
-                sumPaymentAmount = 0 : reMarkDataArray = ""
+                sumPaymentAmount = 0 : paymentNames = ""
 
                 ' sumPaymentAmount drives the rounding value further down, so every payment row is
                 ' summed here, including rows with no C mapping.
@@ -1540,28 +1540,28 @@ Module ExportDataToTRCloudModule
                     ' invoice_note becomes a comma-separated list of payment names in payment row
                     ' order. Credit cards use the card type name, or "Other Credit Card" when that
                     ' name is null.
-                    If reMarkDataArray <> "" Then reMarkDataArray &= ","
+                    If paymentNames <> "" Then paymentNames &= ","
                     Select Case aryDocDetailData(j).Item("PayTypeID")
                         Case POSMySQL.PayTypeEnum.PayTypeCreditCard 'Other Credit Card
                             If IsDBNull(aryDocDetailData(j).Item("CCTypeName")) Then
-                                reMarkDataArray &= "Other Credit Card"
+                                paymentNames &= "Other Credit Card"
                             Else
-                                reMarkDataArray &= aryDocDetailData(j).Item("CCTypeName")
+                                paymentNames &= aryDocDetailData(j).Item("CCTypeName")
                             End If
 
                         Case Else
                             If IsDBNull(aryDocDetailData(j).Item("PayType")) Then aryDocDetailData(j).Item("PayType") = ""
-                            reMarkDataArray &= aryDocDetailData(j).Item("PayType")
+                            paymentNames &= aryDocDetailData(j).Item("PayType")
                     End Select
                 Next
 
-                saleData.invoice_note = reMarkDataArray
+                saleData.invoice_note = paymentNames
 
                 '-- Save Other Product Data
                 If otherProductCValue <> 0 Then
-                    ' Reuses the payment filter still held in detailData_Sha_Name. The
+                    ' Reuses the payment filter still held in detailText. The
                     ' other-product rows are keyed on the same columns.
-                    aryDocDetailOrderData = dtOtherProduct.Select(detailData_Sha_Name)
+                    aryDocDetailOrderData = dtOtherProduct.Select(detailText)
                     If aryDocDetailOrderData.Length <> 0 Then
                         For j = 0 To aryDocDetailOrderData.Length - 1
                             Dim otherProductValue As Decimal = 0
@@ -1602,15 +1602,15 @@ Module ExportDataToTRCloudModule
                 ' added is SalePriceVAT plus ServiceChargeVAT. Any such row sets isUseUValue,
                 ' which turns off the payment VAT mapping below.
                 ' Only the department rows of this receipt or day, by the same filter as the payments.
-                aryDocDetailOrderData = dtOrderByDeptGrouping.Select(detailData_Sha_Name)
+                aryDocDetailOrderData = dtOrderByDeptGrouping.Select(detailText)
                 For j = 0 To aryDocDetailOrderData.Length - 1
                     Select Case aryDocDetailOrderData(j).Item("MappingAmountType")
                         Case ExportSaleTotalProductAmountTypeEnum.NoOfCustomer
                             UpdateValueToUValue(clsVariable, CInt(aryDocDetailOrderData(j).Item("MappingAmountToUValue")), CDec(aryDocDetailOrderData(j).Item("Amount")), saleData)
 
                         Case ExportSaleTotalProductAmountTypeEnum.TotalSaleAmount
-                            normalPrice = CDec(aryDocDetailOrderData(j).Item("SalePriceVAT") + aryDocDetailOrderData(j).Item("ServiceChargeVAT"))
-                            UpdateValueToCValue(clsVariable, CInt(aryDocDetailOrderData(j).Item("MappingAmountToUValue")), normalPrice, saleData)
+                            vatAmount = CDec(aryDocDetailOrderData(j).Item("SalePriceVAT") + aryDocDetailOrderData(j).Item("ServiceChargeVAT"))
+                            UpdateValueToCValue(clsVariable, CInt(aryDocDetailOrderData(j).Item("MappingAmountToUValue")), vatAmount, saleData)
 
                             isUseUValue = True
                     End Select
@@ -1632,8 +1632,8 @@ Module ExportDataToTRCloudModule
                             ' the transaction VAT percent at 4 decimal places and is written back
                             ' to PayPriceVAT, which the mapping below reads.
                             If aryDocDetailData(j).Item("IsCalculateVAT") = SalePayDetailCalculateVATEnum.NoCalculateVAT And aryDocDetailOrderData(0).Item("CalculateVATWhenPaymentNoVAT") = 1 Then
-                                normalPrice = pRoMiSeUtil.CalculateVATFor4Digit(CDec(aryDocDetailData(j).Item("Amount")), CDec(dtTransData.Rows(i).Item("VATPercent")), 4)
-                                aryDocDetailData(j).Item("PayPriceVAT") = normalPrice
+                                vatAmount = pRoMiSeUtil.CalculateVATFor4Digit(CDec(aryDocDetailData(j).Item("Amount")), CDec(dtTransData.Rows(i).Item("VATPercent")), 4)
+                                aryDocDetailData(j).Item("PayPriceVAT") = vatAmount
                             End If
                         End If
 
@@ -1651,8 +1651,8 @@ Module ExportDataToTRCloudModule
                 ' Free bills are skipped after the payload is built but before signing and
                 ' sending, so they get no log row and no success mark.
                 If clsVariable.ConfigData.NotSendDataForFreeBill = True And dtTransData.Rows(i).Item("ReceiptPayPrice") = 0 Then
-                    detailData_Sha_Name = "Skip Send Data For Transaction Is Free Bill."
-                    WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                    detailText = "Skip Send Data For Transaction Is Free Bill."
+                    WriteDataLogFile(clsVariable, detailText, "")
                     Continue For
                 End If
 
@@ -1663,16 +1663,16 @@ Module ExportDataToTRCloudModule
 
                 Dim formatCurrentDateTime As String = pRoMiSeUtil.FormatDateTimeForMySQL(currentDateTime)
 
-                jsondData = serializer.Serialize(saleData)
+                jsonData = serializer.Serialize(saleData)
                 exportResult = New TRCloudResult_Data
-                isSendComplete = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_Sale, exportResult, resultText)
+                isSendComplete = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_Sale, exportResult, resultText)
 
                 ' A per-day payload has no single transaction to log against, so only per-receipt
                 ' mode writes the log row and the success mark.
                 If clsVariable.ConfigData.Sale_Export1TransactionPerDay = 0 Then 'Not Group By All Day
                     '-- after save -> insert log and update export success transaction
-                    detailData_Sha_Name = "Insert TransactionLog"
-                    WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                    detailText = "Insert TransactionLog"
+                    WriteDataLogFile(clsVariable, detailText, "")
 
                     ExportTRCloudSQL.InsertExportTransactionLog(clsVariable.POSDBUtil, _
                                                                 clsVariable.POSConn, _
@@ -1722,7 +1722,7 @@ Module ExportDataToTRCloudModule
         WriteDataLogFile(clsVariable, "ExportPrepaidRefundDataToTRCloudProcess Start", "")
 
         Dim i As Integer
-        Dim prodcutPricePerUnit, totalPrice, totalAmount, totalTaxAmount, totalNet, grandTotal, totalVat, totalNetPrice, taxAmount As Decimal
+        Dim productPricePerUnit, totalPrice, totalAmount, refundAmount, totalNet, grandTotal, totalVat, totalNetPrice, taxAmount As Decimal
         Dim invoiceNumber, originalInvoiceNumber As String
         Dim isUseUValue As Boolean = False
 
@@ -1752,10 +1752,10 @@ Module ExportDataToTRCloudModule
         End If
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
-        Dim jsondData, taxOption As String
+        Dim jsonData, taxOption As String
         Dim saleData As TRCloudSale_Data
         Dim productData As ProductDetail_Data
-        Dim detailData_Sha_Name As String
+        Dim detailText As String
         Dim exportResult As TRCloudResult_Data
 
         taxOption = "ex"
@@ -1772,8 +1772,8 @@ Module ExportDataToTRCloudModule
 
                 '--Set Header Data ------------------------------------------
                 saleData = New TRCloudSale_Data
-                detailData_Sha_Name = "Create Data For RefundID = " & dtRefundData.Rows(i).Item("RefundID") & ", RefundComputerID = " & dtRefundData.Rows(i).Item("RefundComputerID") & ", ReceiptNo = " & invoiceNumber & ", OriginalReceiptNo = " & originalInvoiceNumber
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Create Data For RefundID = " & dtRefundData.Rows(i).Item("RefundID") & ", RefundComputerID = " & dtRefundData.Rows(i).Item("RefundComputerID") & ", ReceiptNo = " & invoiceNumber & ", OriginalReceiptNo = " & originalInvoiceNumber
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 If IsDBNull(dtRefundData.Rows(i).Item("MemberCode")) Then dtRefundData.Rows(i).Item("MemberCode") = ""
                 If IsDBNull(dtRefundData.Rows(i).Item("MemberFirstName")) Then dtRefundData.Rows(i).Item("MemberFirstName") = ""
@@ -1791,29 +1791,29 @@ Module ExportDataToTRCloudModule
                 saleData.customer.update_contact = False
                 saleData.customer.contact_id = CStr(0)
 
-                totalPrice = 0 : prodcutPricePerUnit = 0 : totalAmount = 0 : totalVat = 0 : grandTotal = 0 : totalNetPrice = 0 : taxAmount = 0
+                totalPrice = 0 : productPricePerUnit = 0 : totalAmount = 0 : totalVat = 0 : grandTotal = 0 : totalNetPrice = 0 : taxAmount = 0
 
                 productData = New ProductDetail_Data
                 productData.id = "REFUND"
                 productData.product = "Refund"
 
                 ' RefundAmount is treated as including VAT.
-                totalTaxAmount = CDec(dtRefundData.Rows(i).Item("RefundAmount"))
+                refundAmount = CDec(dtRefundData.Rows(i).Item("RefundAmount"))
 
-                totalNet = pRoMiSeUtil.CalculateProductPriceExcludeVATWithDecimalPosition(totalTaxAmount, CDec(dtRefundData.Rows(i).Item("VATPercent")), 4)
+                totalNet = pRoMiSeUtil.CalculateProductPriceExcludeVATWithDecimalPosition(refundAmount, CDec(dtRefundData.Rows(i).Item("VATPercent")), 4)
                 totalNet = CDec(Format(totalNet, clsVariable.ConfigData.Format_Price))
                 ' The tax is the difference, so before plus VAT always equals RefundAmount
                 ' exactly. Example: if 107.00 at 7 percent yields 100.00, the tax is 7.00.
-                taxAmount = totalTaxAmount - totalNet
+                taxAmount = refundAmount - totalNet
 
-                prodcutPricePerUnit = totalNet
+                productPricePerUnit = totalNet
 
-                productData.price = CDec(Format(prodcutPricePerUnit, clsVariable.ConfigData.Format_Price))
+                productData.price = CDec(Format(productPricePerUnit, clsVariable.ConfigData.Format_Price))
                 productData.quantity = CStr(1)
                 productData.discount = CStr(0)
                 productData.vat = CStr(taxAmount)
                 productData.before = totalNet
-                productData.amount = totalTaxAmount
+                productData.amount = refundAmount
                 productData.acc_code = ""
                 productData.[return] = "n"
 
@@ -1825,11 +1825,11 @@ Module ExportDataToTRCloudModule
                 totalVat = totalVat + taxAmount
                 grandTotal = grandTotal + (totalNet + taxAmount)
 
-                detailData_Sha_Name = "Refund AmountBeforeVAT = " & _
+                detailText = "Refund AmountBeforeVAT = " & _
                                       Format(totalNetPrice, "0.##") & ", VAT = " & _
                                       Format(totalVat, "0.00") & ", RefundAmount = " & _
                                       Format(grandTotal, "0.00")
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 saleData.dropbox = New List(Of String)
                 saleData.type = "cn"
@@ -1880,16 +1880,16 @@ Module ExportDataToTRCloudModule
 
                 formatCurrentDateTime = pRoMiSeUtil.FormatDateTimeForMySQL(currentDateTime)
 
-                jsondData = serializer.Serialize(saleData)
+                jsonData = serializer.Serialize(saleData)
                 ' The masked payload is logged here as well as inside the send call.
-                WriteDataLogFile(clsVariable, Replace(jsondData, clsVariable.ConfigData.WS_PassKey, "********"), "")
+                WriteDataLogFile(clsVariable, Replace(jsonData, clsVariable.ConfigData.WS_PassKey, "********"), "")
 
                 exportResult = New TRCloudResult_Data
-                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsondData, clsVariable.ConfigData.WS_URL_PrepaidRefund, exportResult, resultText)
+                Dim isSendComplete As Boolean = SendExportDataListToTRCloudWebService(clsVariable, jsonData, clsVariable.ConfigData.WS_URL_PrepaidRefund, exportResult, resultText)
 
                 '-- after save -> insert log and update export success transaction
-                detailData_Sha_Name = "Insert TransactionLog"
-                WriteDataLogFile(clsVariable, detailData_Sha_Name, "")
+                detailText = "Insert TransactionLog"
+                WriteDataLogFile(clsVariable, detailText, "")
 
                 ' The message is prefixed with "PrepaidRefund : " because refund results share the
                 ' transaction log with sale results.
