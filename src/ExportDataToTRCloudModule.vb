@@ -148,7 +148,7 @@ Module ExportDataToTRCloudModule
                 poData.document_number = poDocNumber
                 poData.reference = CStr(dtDocument.Rows(i).Item("InvoiceRef"))
                 poData.invoice_note = CStr(dtDocument.Rows(i).Item("Remark"))
-                poData.discount = CStr(0)
+                poData.discount = "0"
                 poData.tax = Format(totalTaxAmount, clsVariable.ConfigData.Format_Price)
                 poData.total = CDec(Format(totalNetPrice, clsVariable.ConfigData.Format_Price))
                 poData.grand_total = CDec(Format(totalGrandTotal, clsVariable.ConfigData.Format_Price))
@@ -336,7 +336,7 @@ Module ExportDataToTRCloudModule
                 poData.invoice_no = poDocNumber
                 poData.reference = CStr(dtDocument.Rows(i).Item("InvoiceRef"))
                 poData.invoice_note = CStr(dtDocument.Rows(i).Item("Remark"))
-                poData.discount = CStr(0)
+                poData.discount = "0"
                 poData.tax = Format(totalTaxAmount, clsVariable.ConfigData.Format_Price)
                 poData.total = CDec(Format(totalNetPrice, clsVariable.ConfigData.Format_Price))
                 poData.grand_total = CDec(Format(totalGrandTotal, clsVariable.ConfigData.Format_Price))
@@ -350,7 +350,7 @@ Module ExportDataToTRCloudModule
                 poData.payment = ""
                 poData.wht = ""
                 poData.po = ""
-                poData.tax_report = CDec("1")
+                poData.tax_report = 1
                 poData.fx = ""
                 poData.rate = ""
                 poData.company_id = clsVariable.ConfigData.WS_CompanyID
@@ -1275,7 +1275,7 @@ Module ExportDataToTRCloudModule
                     saleData.customer.title = CStr(dtTransData.Rows(i).Item("MemberCode"))
                     ' Two spaces join the names and Trim strips only the ends. So an empty first
                     ' name gives just the last name, and an empty last name gives just the first.
-                    saleData.customer.name = Trim(CStr(dtTransData.Rows(i).Item("MemberFirstName") & "  " & dtTransData.Rows(i).Item("MemberLastName")))
+                    saleData.customer.name = Trim(dtTransData.Rows(i).Item("MemberFirstName") & "  " & dtTransData.Rows(i).Item("MemberLastName"))
                 End If
                 saleData.customer.organization = ""
                 saleData.customer.branch = ""
@@ -1286,7 +1286,7 @@ Module ExportDataToTRCloudModule
                 saleData.customer.identifier = "normal"
                 saleData.customer.add_contact = True
                 saleData.customer.update_contact = False
-                saleData.customer.contact_id = CStr(0)
+                saleData.customer.contact_id = "0"
 
                 ' The totals are reset for each payload, and in per-day mode they cover the whole
                 ' day.
@@ -1348,7 +1348,7 @@ Module ExportDataToTRCloudModule
                         ' own discount and the header discount is 0. Changing one side without the
                         ' other would count the discount twice or not at all.
                         If clsVariable.ConfigData.Sale_ExportDiscountToEachProduct = ExportDiscountToEachProductEnum.NotExportDiscount Then
-                            productData.discount = CStr(0)
+                            productData.discount = "0"
                             productData.vat = CStr(row.Item("TotalRetailPriceVAT"))
                             productData.before = CDec(row.Item("TotalRetailPriceBeforeVAT"))
                             productData.amount = CDec(row.Item("TotalRetailPriceBeforeVAT") + row.Item("TotalRetailPriceVAT"))
@@ -1364,12 +1364,12 @@ Module ExportDataToTRCloudModule
                         ' send the fixed Sale_ExportProductCostText.
                         If clsVariable.ConfigData.Sale_ExportProductCost = ExportProductCostTypeEnum.ProductCostTypeFIFOLIFO Then
                             If dtProductCost.Rows.Count = 0 Then
-                                productData.cost = CStr(0)
+                                productData.cost = "0"
                             Else
                                 ' Only the first matching cost row is used.
                                 aryDocDetailData = dtProductCost.Select("ProductID = " & row.Item("ProductID"))
                                 If aryDocDetailData.Length = 0 Then
-                                    productData.cost = CStr(0)
+                                    productData.cost = "0"
                                 Else
                                     If IsDBNull(aryDocDetailData(0).Item("TotalProductCost")) Then aryDocDetailData(0).Item("TotalProductCost") = 0
                                     productData.cost = CStr(aryDocDetailData(0).Item("TotalProductCost"))
@@ -1477,7 +1477,7 @@ Module ExportDataToTRCloudModule
                 If clsVariable.ConfigData.Sale_ExportDiscountToEachProduct = ExportDiscountToEachProductEnum.NotExportDiscount Then
                     saleData.discount = Format(discountAmount, clsVariable.ConfigData.Format_Price)
                 Else
-                    saleData.discount = CStr(0)
+                    saleData.discount = "0"
                 End If
                 saleData.tax = Format(saleAmountVAT, clsVariable.ConfigData.Format_Price)
                 ' total is the amount before VAT including service charge. total plus tax equals
@@ -1779,7 +1779,7 @@ Module ExportDataToTRCloudModule
                 If IsDBNull(dtRefundData.Rows(i).Item("MemberFirstName")) Then dtRefundData.Rows(i).Item("MemberFirstName") = ""
                 If IsDBNull(dtRefundData.Rows(i).Item("MemberLastName")) Then dtRefundData.Rows(i).Item("MemberLastName") = ""
                 saleData.customer.title = CStr(dtRefundData.Rows(i).Item("MemberCode"))
-                saleData.customer.name = Trim(CStr(dtRefundData.Rows(i).Item("MemberFirstName") & "  " & dtRefundData.Rows(i).Item("MemberLastName")))
+                saleData.customer.name = Trim(dtRefundData.Rows(i).Item("MemberFirstName") & "  " & dtRefundData.Rows(i).Item("MemberLastName"))
                 saleData.customer.organization = ""
                 saleData.customer.branch = ""
                 saleData.customer.email = ""
@@ -1789,7 +1789,7 @@ Module ExportDataToTRCloudModule
                 saleData.customer.identifier = "normal"
                 saleData.customer.add_contact = True
                 saleData.customer.update_contact = False
-                saleData.customer.contact_id = CStr(0)
+                saleData.customer.contact_id = "0"
 
                 totalPrice = 0 : productPricePerUnit = 0 : totalAmount = 0 : totalVat = 0 : grandTotal = 0 : totalNetPrice = 0 : taxAmount = 0
 
@@ -1809,8 +1809,8 @@ Module ExportDataToTRCloudModule
                 productPricePerUnit = totalNet
 
                 productData.price = CDec(Format(productPricePerUnit, clsVariable.ConfigData.Format_Price))
-                productData.quantity = CStr(1)
-                productData.discount = CStr(0)
+                productData.quantity = "1"
+                productData.discount = "0"
                 productData.vat = CStr(taxAmount)
                 productData.before = totalNet
                 productData.amount = refundAmount
@@ -1847,7 +1847,7 @@ Module ExportDataToTRCloudModule
                 saleData.original_invoice = originalInvoiceNumber
                 saleData.reference = ""
                 saleData.invoice_note = ""
-                saleData.discount = CStr(0)
+                saleData.discount = "0"
                 saleData.tax = Format(totalVat, clsVariable.ConfigData.Format_Price)
                 saleData.total = CDec(Format(totalNetPrice, clsVariable.ConfigData.Format_Price))
                 saleData.grand_total = CDec(Format(grandTotal, clsVariable.ConfigData.Format_Price))
@@ -2135,7 +2135,7 @@ Module ExportDataToTRCloudModule
             trResult = serializer.Deserialize(Of TRCloudResult_Data)(result)
         Catch ex As Exception
             trResult = New TRCloudResult_Data
-            trResult.success = CStr(0)
+            trResult.success = "0"
             trResult.message = result
         End Try
 
