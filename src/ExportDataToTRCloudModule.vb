@@ -1211,7 +1211,7 @@ Module ExportDataToTRCloudModule
         ' Without a shop config row, the department comes from company_format and the
         ' other-product and customer-count mappings stay off, because zero means not mapped.
         If dtShopConfig.Rows.Count = 0 Then
-            departmentCodeFrom = 1
+            departmentCodeFrom = TRCloudConfig_Data.SALE_DEPARTMENTCODE_FROMRECEIPTHEADER
             noCustomerUValue = 0
             otherProductCValue = 0
         Else
@@ -1737,7 +1737,7 @@ Module ExportDataToTRCloudModule
         Dim otherProductCValue, noCustomerUValue As Integer
 
         If dtShopConfig.Rows.Count = 0 Then
-            departmentCodeFrom = 1
+            departmentCodeFrom = TRCloudConfig_Data.SALE_DEPARTMENTCODE_FROMRECEIPTHEADER
             noCustomerUValue = 0
             otherProductCValue = 0
         Else

@@ -553,12 +553,12 @@ Public Class ExportTRCloudSQL
 
             'group product
             Select Case groupProductBy
-                Case 1
+                Case TRCloudConfig_Data.EXPORTSALE_GROUPPRODUCT_BYPRODUCTGROUP
                     selectFieldInGroup = " pg.ProductGroupID as ProductID, pg.ProductGroupCode as ProductCode, pg.ProductGroupName as ProductName "
                     field = ", pg.ProductGroupID, pg.ProductGroupCode, pg.ProductGroupName "
                     groupField = ", pg.ProductGroupCode "
 
-                Case 3
+                Case TRCloudConfig_Data.EXPORTSALE_GROUPPRODUCT_BYPRODUCTS
                     selectFieldInGroup = " p.ProductID as ProductID, p.ProductCode as ProductCode, p.ProductName as ProductName"
                     field = ", p.ProductID, p.ProductCode, p.ProductName "
                     groupField = ", p.ProductCode "
@@ -721,12 +721,12 @@ Public Class ExportTRCloudSQL
 
             'group product
             Select Case groupProductBy
-                Case 1
+                Case TRCloudConfig_Data.EXPORTSALE_GROUPPRODUCT_BYPRODUCTGROUP
                     selectFieldInGroup = " pg.ProductGroupID as ProductID, pg.ProductGroupCode as ProductCode, pg.ProductGroupName as ProductName "
                     field = ", pg.ProductGroupID, pg.ProductGroupCode, pg.ProductGroupName "
                     secondGroupField = ", pg.ProductGroupCode "
 
-                Case 3
+                Case TRCloudConfig_Data.EXPORTSALE_GROUPPRODUCT_BYPRODUCTS
                     selectFieldInGroup = " p.ProductID as ProductID, p.ProductCode as ProductCode, p.ProductName as ProductName"
                     field = ", p.ProductID, p.ProductCode, p.ProductName "
                     secondGroupField = ", p.ProductCode "

@@ -25,13 +25,13 @@ Public Class POSExportDataToTRCloud
     ''' NotSendDataToTRCloud overloads take shopID first.
     ''' </summary>
     Public Function ExportPOData_AllDay(ByVal startDate As Date, ByVal endDate As Date, ByVal shopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_AllDay(clsVariable, 1, startDate, endDate, shopID, resultText)
+        Return ExportDocumentData_AllDay(clsVariable, ExportDataDocumentTypeEnum.PO, startDate, endDate, shopID, resultText)
     End Function
     Public Function ExportPOData_OneDocument(ByVal docID As Integer, ByVal docShopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_OneDocument(clsVariable, 1, docID, docShopID, resultText)
+        Return ExportDocumentData_OneDocument(clsVariable, ExportDataDocumentTypeEnum.PO, docID, docShopID, resultText)
     End Function
     Public Function ExportPOData_NotSendDataToTRCloud(ByVal shopID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, 1, shopID, startDate, endDate, resultText)
+        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, ExportDataDocumentTypeEnum.PO, shopID, startDate, endDate, resultText)
     End Function
 
 
@@ -39,13 +39,13 @@ Public Class POSExportDataToTRCloud
     ''' These three pass type 2.
     ''' </summary>
     Public Function ExportDROData_AllDay(ByVal startDate As Date, ByVal endDate As Date, ByVal shopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_AllDay(clsVariable, 2, startDate, endDate, shopID, resultText)
+        Return ExportDocumentData_AllDay(clsVariable, ExportDataDocumentTypeEnum.DRO, startDate, endDate, shopID, resultText)
     End Function
     Public Function ExportDROData_OneDocument(ByVal docID As Integer, ByVal docShopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_OneDocument(clsVariable, 2, docID, docShopID, resultText)
+        Return ExportDocumentData_OneDocument(clsVariable, ExportDataDocumentTypeEnum.DRO, docID, docShopID, resultText)
     End Function
     Public Function ExportDROData_NotSendDataToTRCloud(ByVal shopID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, 2, shopID, startDate, endDate, resultText)
+        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, ExportDataDocumentTypeEnum.DRO, shopID, startDate, endDate, resultText)
     End Function
 
 
@@ -53,39 +53,39 @@ Public Class POSExportDataToTRCloud
     ''' These three pass type 3.
     ''' </summary>
     Public Function ExportTransferData_AllDay(ByVal startDate As Date, ByVal endDate As Date, ByVal shopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_AllDay(clsVariable, 3, startDate, endDate, shopID, resultText)
+        Return ExportDocumentData_AllDay(clsVariable, ExportDataDocumentTypeEnum.Transfer, startDate, endDate, shopID, resultText)
     End Function
     Public Function ExportTransferData_OneDocument(ByVal docID As Integer, ByVal docShopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_OneDocument(clsVariable, 3, docID, docShopID, resultText)
+        Return ExportDocumentData_OneDocument(clsVariable, ExportDataDocumentTypeEnum.Transfer, docID, docShopID, resultText)
     End Function
     Public Function ExportTransferData_NotSendDataToTRCloud(ByVal shopID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, 3, shopID, startDate, endDate, resultText)
+        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, ExportDataDocumentTypeEnum.Transfer, shopID, startDate, endDate, resultText)
     End Function
 
     ''' <summary>
     ''' These three pass type 4.
     ''' </summary>
     Public Function ExportROTransferData_AllDay(ByVal startDate As Date, ByVal endDate As Date, ByVal shopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_AllDay(clsVariable, 4, startDate, endDate, shopID, resultText)
+        Return ExportDocumentData_AllDay(clsVariable, ExportDataDocumentTypeEnum.ROTransfer, startDate, endDate, shopID, resultText)
     End Function
     Public Function ExportROTransferData_OneDocument(ByVal docID As Integer, ByVal docShopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_OneDocument(clsVariable, 4, docID, docShopID, resultText)
+        Return ExportDocumentData_OneDocument(clsVariable, ExportDataDocumentTypeEnum.ROTransfer, docID, docShopID, resultText)
     End Function
     Public Function ExportROTransferData_NotSendDataToTRCloud(ByVal shopID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, 4, shopID, startDate, endDate, resultText)
+        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, ExportDataDocumentTypeEnum.ROTransfer, shopID, startDate, endDate, resultText)
     End Function
 
     ''' <summary>
     ''' These three pass type 5.
     ''' </summary>
     Public Function ExportTransferStockData_AllDay(ByVal startDate As Date, ByVal endDate As Date, ByVal shopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_AllDay(clsVariable, 5, startDate, endDate, shopID, resultText)
+        Return ExportDocumentData_AllDay(clsVariable, ExportDataDocumentTypeEnum.TransferStock, startDate, endDate, shopID, resultText)
     End Function
     Public Function ExportTransferStockData_OneDocument(ByVal docID As Integer, ByVal docShopID As Integer, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_OneDocument(clsVariable, 5, docID, docShopID, resultText)
+        Return ExportDocumentData_OneDocument(clsVariable, ExportDataDocumentTypeEnum.TransferStock, docID, docShopID, resultText)
     End Function
     Public Function ExportTransferStockData_NotSendDataToTRCloud(ByVal shopID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByRef resultText As String) As Boolean
-        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, 5, shopID, startDate, endDate, resultText)
+        Return ExportDocumentData_NotSendDataToTRCloud(clsVariable, ExportDataDocumentTypeEnum.TransferStock, shopID, startDate, endDate, resultText)
     End Function
 #End Region
 
@@ -110,7 +110,7 @@ Public Class POSExportDataToTRCloud
         Dim dtSaleSummary As DataTable
         dtSaleSummary = ExportTRCloudSQL.GetExportTransctionAndOrderDetailAndPaymentData(clsVariable.POSDBUtil, clsVariable.POSConn, shopID, startDate_MySQL, endDate_MySQL, clsVariable.ConfigData.Sale_GroupProductBy, clsVariable.ConfigData.Sale_Export1TransactionPerDay, dtTransaction, dtModifierDetail, dtPayment, dtProductShop)
 
-        If clsVariable.ConfigData.Sale_ExportProductCost = 1 Then
+        If clsVariable.ConfigData.Sale_ExportProductCost = ExportProductCostTypeEnum.ProductCostTypeFIFOLIFO Then
             ' Month and year come from endDate only, so a range that crosses a month boundary uses
             ' the last month's cost.
             Dim selectedMonth As Integer = endDate.Month
@@ -142,7 +142,7 @@ Public Class POSExportDataToTRCloud
     ''' </summary>
     Public Function ExportTransactionSaleData_MultipleTransactionInShop(ByVal shopID As Integer, transID() As Integer, ByVal transComID() As Integer, ByVal fromSaleDate As Date, ByVal toSaleDate As Date, ByRef resultText As String) As Boolean
         Dim dtProductCost As DataTable
-        If clsVariable.ConfigData.Sale_ExportProductCost = 1 Then
+        If clsVariable.ConfigData.Sale_ExportProductCost = ExportProductCostTypeEnum.ProductCostTypeFIFOLIFO Then
             Dim selectedMonth As Integer = toSaleDate.Month
             Dim selectedYear As Integer = toSaleDate.Year
 
@@ -201,7 +201,7 @@ Public Class POSExportDataToTRCloud
 
             Dim dtSaleSummary As DataTable = ExportTRCloudSQL.GetExportTransctionAndOrderDetailAndPaymentData_OneTransaction(clsVariable.POSDBUtil, clsVariable.POSConn, CInt(dtTrans.Rows(i)("TransactionID")), CInt(dtTrans.Rows(i)("ComputerID")), clsVariable.ConfigData.Sale_GroupProductBy, dtTransaction, dtModifyDetail, dtPayment, dtProductShop)
 
-            If clsVariable.ConfigData.Sale_ExportProductCost = 1 Then
+            If clsVariable.ConfigData.Sale_ExportProductCost = ExportProductCostTypeEnum.ProductCostTypeFIFOLIFO Then
                 'extract sale summary per day for condition on dtProductCost
                 If dtSaleSummary.Rows.Count > 0 Then
                     ' Taking the first and last rows as the span holds only if the rows come back
