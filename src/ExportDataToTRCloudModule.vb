@@ -1041,8 +1041,7 @@ Module ExportDataToTRCloudModule
         Dim dtDocNotSend As DataTable
         dtDocNotSend = ExportTRCloudSQL.GetDocumentNotSendToTRCloud(clsVariable.POSDBUtil, clsVariable.POSConn, CStr(shopID), formatStartDateString, formatEndDateString, docType, True)
         If dtDocNotSend.Rows.Count > 0 Then
-            formatStartDateString = "There is " & dtDocNotSend.Rows.Count & " document(s) wait for sending to TR Cloud."
-            WriteDataLogFile(clsVariable, formatStartDateString, "")
+            WriteDataLogFile(clsVariable, "There is " & dtDocNotSend.Rows.Count & " document(s) wait for sending to TR Cloud.", "")
         End If
 
         Dim isSuccess As Boolean = True
@@ -1050,32 +1049,30 @@ Module ExportDataToTRCloudModule
         Dim dtDocument, dtDocDetail As DataTable
         Dim i As Integer
         For i = 0 To dtDocNotSend.Rows.Count - 1
-            dtDocument = New DataTable
-            ' The returned table holds the document headers and dtDocument is filled with the
-            ' detail rows. That is why they are passed on in the order dtDocDetail, dtDocument.
-            dtDocDetail = ExportTRCloudSQL.GetExportDocumentAndDetail_OneDocument(clsVariable.POSDBUtil, clsVariable.POSConn, CInt(dtDocNotSend.Rows(i).Item("DocumentID")), CInt(dtDocNotSend.Rows(i).Item("ShopID")), docType, dtDocument)
+            dtDocDetail = New DataTable
+            dtDocument = ExportTRCloudSQL.GetExportDocumentAndDetail_OneDocument(clsVariable.POSDBUtil, clsVariable.POSConn, CInt(dtDocNotSend.Rows(i).Item("DocumentID")), CInt(dtDocNotSend.Rows(i).Item("ShopID")), docType, dtDocDetail)
 
             Select Case exportForDocType
                 Case ExportDataDocumentTypeEnum.PO
                     If clsVariable.ConfigData.ExportDataPOType = ExportDataPOTypeEnum.PO Then
-                        isSuccess = ExportPODataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText)
+                        isSuccess = ExportPODataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
                     Else
-                        isSuccess = ExportPOExpenseDataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText)
+                        isSuccess = ExportPOExpenseDataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
                     End If
 
                     If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
 
                 Case ExportDataDocumentTypeEnum.DRO
-                    isSuccess = ExportDRODataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText)
+                    isSuccess = ExportDRODataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
                     If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
                 Case ExportDataDocumentTypeEnum.Transfer, ExportDataDocumentTypeEnum.ROTransfer
-                    isSuccess = ExportTransferOrROTransferDocumentDataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, exportForDocType, resultText)
+                    isSuccess = ExportTransferOrROTransferDocumentDataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, exportForDocType, resultText)
                     If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
                 Case ExportDataDocumentTypeEnum.TransferStock
-                    isSuccess = ExportTransferStockDocumentDataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText)
+                    isSuccess = ExportTransferStockDocumentDataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
                     If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
                 Case Else
-                    If ExportPODataToTRCloudProcess(clsVariable, dtDocDetail, dtDocument, resultText) = False Then
+                    If ExportPODataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText) = False Then
                         resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
                         isSuccess = False
                     End If

@@ -101,14 +101,14 @@ Public Class POSExportDataToTRCloud
         Dim saleReportTypeID As String = "19"
         PreGenDataSQL.PreGenSQL.PrepareSummaryDataForCreateSaleReport(clsVariable.POSDBUtil, clsVariable.POSConn, 2, saleReportTypeID, shopID, startDate_MySQL, endDate_MySQL)
 
-        Dim dtTransaction As New DataTable
-        Dim dtModifierDetail As New DataTable
-        Dim dtPayment As New DataTable
+        Dim dtOrderData As New DataTable
+        Dim dtPaymentData As New DataTable
+        Dim dtOtherProductData As New DataTable
         Dim dtProductCost As DataTable
-        Dim dtProductShop As New DataTable
+        Dim dtOrderByDeptMapping As New DataTable
 
         Dim dtSaleSummary As DataTable
-        dtSaleSummary = ExportTRCloudSQL.GetExportTransctionAndOrderDetailAndPaymentData(clsVariable.POSDBUtil, clsVariable.POSConn, shopID, startDate_MySQL, endDate_MySQL, clsVariable.ConfigData.Sale_GroupProductBy, clsVariable.ConfigData.Sale_Export1TransactionPerDay, dtTransaction, dtModifierDetail, dtPayment, dtProductShop)
+        dtSaleSummary = ExportTRCloudSQL.GetExportTransctionAndOrderDetailAndPaymentData(clsVariable.POSDBUtil, clsVariable.POSConn, shopID, startDate_MySQL, endDate_MySQL, clsVariable.ConfigData.Sale_GroupProductBy, clsVariable.ConfigData.Sale_Export1TransactionPerDay, dtOrderData, dtPaymentData, dtOtherProductData, dtOrderByDeptMapping)
 
         If clsVariable.ConfigData.Sale_ExportProductCost = ExportProductCostTypeEnum.ProductCostTypeFIFOLIFO Then
             ' Month and year come from endDate only, so a range that crosses a month boundary uses
@@ -123,7 +123,7 @@ Public Class POSExportDataToTRCloud
             dtProductCost = New DataTable
         End If
 
-        Return ExportTransactionDataToTRCloudProcess(clsVariable, shopID, dtSaleSummary, dtTransaction, dtModifierDetail, dtPayment, dtProductShop, dtProductCost, resultText)
+        Return ExportTransactionDataToTRCloudProcess(clsVariable, shopID, dtSaleSummary, dtOrderData, dtPaymentData, dtOtherProductData, dtOrderByDeptMapping, dtProductCost, resultText)
 
     End Function
     ''' <summary>
@@ -179,10 +179,7 @@ Public Class POSExportDataToTRCloud
         Dim dtTrans As DataTable = ExportTRCloudSQL.GetTransactionNotSendToTRCloud(clsVariable.POSDBUtil, clsVariable.POSConn, shopID, startSaleDate_MySQL, endSaleDate_MySQL, clsVariable.ConfigData.NotSendDataForFreeBill, True)
 
         If dtTrans.Rows.Count > 0 Then
-            ' The date string is reused as the log message because it is no longer needed after
-            ' the query.
-            startSaleDate_MySQL = "There is " & dtTrans.Rows.Count & " transaction(s) wait for sending to TR Cloud."
-            WriteDataLogFile(clsVariable, startSaleDate_MySQL, "")
+            WriteDataLogFile(clsVariable, "There is " & dtTrans.Rows.Count & " transaction(s) wait for sending to TR Cloud.", "")
         End If
 
         For i As Integer = 0 To dtTrans.Rows.Count - 1
@@ -193,13 +190,13 @@ Public Class POSExportDataToTRCloud
             End If
 
 
-            Dim dtTransaction As New DataTable
-            Dim dtModifyDetail As New DataTable
-            Dim dtPayment As New DataTable
+            Dim dtOrderData As New DataTable
+            Dim dtPaymentData As New DataTable
+            Dim dtOtherProductData As New DataTable
             Dim dtProductCost As DataTable
-            Dim dtProductShop As New DataTable
+            Dim dtOrderByDeptMapping As New DataTable
 
-            Dim dtSaleSummary As DataTable = ExportTRCloudSQL.GetExportTransctionAndOrderDetailAndPaymentData_OneTransaction(clsVariable.POSDBUtil, clsVariable.POSConn, CInt(dtTrans.Rows(i)("TransactionID")), CInt(dtTrans.Rows(i)("ComputerID")), clsVariable.ConfigData.Sale_GroupProductBy, dtTransaction, dtModifyDetail, dtPayment, dtProductShop)
+            Dim dtSaleSummary As DataTable = ExportTRCloudSQL.GetExportTransctionAndOrderDetailAndPaymentData_OneTransaction(clsVariable.POSDBUtil, clsVariable.POSConn, CInt(dtTrans.Rows(i)("TransactionID")), CInt(dtTrans.Rows(i)("ComputerID")), clsVariable.ConfigData.Sale_GroupProductBy, dtOrderData, dtPaymentData, dtOtherProductData, dtOrderByDeptMapping)
 
             If clsVariable.ConfigData.Sale_ExportProductCost = ExportProductCostTypeEnum.ProductCostTypeFIFOLIFO Then
                 'extract sale summary per day for condition on dtProductCost
@@ -221,7 +218,7 @@ Public Class POSExportDataToTRCloud
                 dtProductCost = New DataTable
             End If
 
-            If ExportTransactionDataToTRCloudProcess(clsVariable, shopID, dtSaleSummary, dtTransaction, dtModifyDetail, dtPayment, dtProductShop, dtProductCost, resultText) = False Then
+            If ExportTransactionDataToTRCloudProcess(clsVariable, shopID, dtSaleSummary, dtOrderData, dtPaymentData, dtOtherProductData, dtOrderByDeptMapping, dtProductCost, resultText) = False Then
                 resultText = "CalculateDataForExportForTransactionNotSendToTRCloud Failed : " & resultText
                 result = False
             End If
@@ -327,8 +324,7 @@ Public Class POSExportDataToTRCloud
         Dim dtTrans As DataTable = ExportTRCloudSQL.GetPrepaidRefundNotSendToTRCloud(clsVariable.POSDBUtil, clsVariable.POSConn, shopID, startSaleDate_MySQL, endSaleDate_MySQL, True)
 
         If dtTrans.Rows.Count > 0 Then
-            startSaleDate_MySQL = "There is " & dtTrans.Rows.Count & " refund transaction(s) wait for sending to TR Cloud."
-            WriteDataLogFile(clsVariable, startSaleDate_MySQL, "")
+            WriteDataLogFile(clsVariable, "There is " & dtTrans.Rows.Count & " refund transaction(s) wait for sending to TR Cloud.", "")
         End If
 
         For i As Integer = 0 To dtTrans.Rows.Count - 1
