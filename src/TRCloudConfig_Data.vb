@@ -226,36 +226,36 @@ Public Class TRCloudConfig_Data
             End If
 
 
-        ' Null approve statuses become "", which replaces the "yes" defaults.
-        If dtConfigSetting.Columns.Contains("ApproveStatus_DRO") Then
-            If IsDBNull(dtConfigSetting.Rows(0)("ApproveStatus_DRO")) Then dtConfigSetting.Rows(0)("ApproveStatus_DRO") = ""
-            If IsDBNull(dtConfigSetting.Rows(0)("ApproveStatus_Transfer")) Then dtConfigSetting.Rows(0)("ApproveStatus_Transfer") = ""
-            If IsDBNull(dtConfigSetting.Rows(0)("ApproveStatus_ROTransfer")) Then dtConfigSetting.Rows(0)("ApproveStatus_ROTransfer") = ""
+            ' Null approve statuses become "", which replaces the "yes" defaults.
+            If dtConfigSetting.Columns.Contains("ApproveStatus_DRO") Then
+                If IsDBNull(dtConfigSetting.Rows(0)("ApproveStatus_DRO")) Then dtConfigSetting.Rows(0)("ApproveStatus_DRO") = ""
+                If IsDBNull(dtConfigSetting.Rows(0)("ApproveStatus_Transfer")) Then dtConfigSetting.Rows(0)("ApproveStatus_Transfer") = ""
+                If IsDBNull(dtConfigSetting.Rows(0)("ApproveStatus_ROTransfer")) Then dtConfigSetting.Rows(0)("ApproveStatus_ROTransfer") = ""
 
 
-            tmpData.ApproveStatus_DRO = dtConfigSetting.Rows(0)("ApproveStatus_DRO")
-            tmpData.ApproveStatus_Transfer = dtConfigSetting.Rows(0)("ApproveStatus_Transfer")
-            tmpData.ApproveStatus_ROTransfer = dtConfigSetting.Rows(0)("ApproveStatus_ROTransfer")
-        End If
+                tmpData.ApproveStatus_DRO = dtConfigSetting.Rows(0)("ApproveStatus_DRO")
+                tmpData.ApproveStatus_Transfer = dtConfigSetting.Rows(0)("ApproveStatus_Transfer")
+                tmpData.ApproveStatus_ROTransfer = dtConfigSetting.Rows(0)("ApproveStatus_ROTransfer")
+            End If
 
-        ' The GLEntry_ columns map to the GL_Entry_ fields. A null value clears the "yes" defaults
-        ' for Transfer and ROTransfer.
-        If dtConfigSetting.Columns.Contains("GLEntry_DRO") Then
-            If IsDBNull(dtConfigSetting.Rows(0)("GLEntry_DRO")) Then dtConfigSetting.Rows(0)("GLEntry_DRO") = ""
-            If IsDBNull(dtConfigSetting.Rows(0)("GLEntry_Transfer")) Then dtConfigSetting.Rows(0)("GLEntry_Transfer") = ""
-            If IsDBNull(dtConfigSetting.Rows(0)("GLEntry_ROTransfer")) Then dtConfigSetting.Rows(0)("GLEntry_ROTransfer") = ""
-            tmpData.GL_Entry_DRO = dtConfigSetting.Rows(0)("GLEntry_DRO")
-            tmpData.GL_Entry_Transfer = dtConfigSetting.Rows(0)("GLEntry_Transfer")
-            tmpData.GL_Entry_ROTransfer = dtConfigSetting.Rows(0)("GLEntry_ROTransfer")
-        End If
+            ' The GLEntry_ columns map to the GL_Entry_ fields. A null value clears the "yes" defaults
+            ' for Transfer and ROTransfer.
+            If dtConfigSetting.Columns.Contains("GLEntry_DRO") Then
+                If IsDBNull(dtConfigSetting.Rows(0)("GLEntry_DRO")) Then dtConfigSetting.Rows(0)("GLEntry_DRO") = ""
+                If IsDBNull(dtConfigSetting.Rows(0)("GLEntry_Transfer")) Then dtConfigSetting.Rows(0)("GLEntry_Transfer") = ""
+                If IsDBNull(dtConfigSetting.Rows(0)("GLEntry_ROTransfer")) Then dtConfigSetting.Rows(0)("GLEntry_ROTransfer") = ""
+                tmpData.GL_Entry_DRO = dtConfigSetting.Rows(0)("GLEntry_DRO")
+                tmpData.GL_Entry_Transfer = dtConfigSetting.Rows(0)("GLEntry_Transfer")
+                tmpData.GL_Entry_ROTransfer = dtConfigSetting.Rows(0)("GLEntry_ROTransfer")
+            End If
 
-        If dtConfigSetting.Columns.Contains("ExportSaleIncludeProductCost") Then tmpData.Sale_ExportProductCost = dtConfigSetting.Rows(0)("ExportSaleIncludeProductCost")
-        If dtConfigSetting.Columns.Contains("ExportSaleProductCostText") Then
-            If IsDBNull(dtConfigSetting.Rows(0)("ExportSaleProductCostText")) Then dtConfigSetting.Rows(0)("ExportSaleProductCostText") = ""
-            tmpData.Sale_ExportProductCostText = dtConfigSetting.Rows(0)("ExportSaleProductCostText")
-        End If
+            If dtConfigSetting.Columns.Contains("ExportSaleIncludeProductCost") Then tmpData.Sale_ExportProductCost = dtConfigSetting.Rows(0)("ExportSaleIncludeProductCost")
+            If dtConfigSetting.Columns.Contains("ExportSaleProductCostText") Then
+                If IsDBNull(dtConfigSetting.Rows(0)("ExportSaleProductCostText")) Then dtConfigSetting.Rows(0)("ExportSaleProductCostText") = ""
+                tmpData.Sale_ExportProductCostText = dtConfigSetting.Rows(0)("ExportSaleProductCostText")
+            End If
 
-        If dtConfigSetting.Columns.Contains("ExportDiscountToEachItem") Then tmpData.Sale_ExportDiscountToEachProduct = dtConfigSetting.Rows(0)("ExportDiscountToEachItem")
+            If dtConfigSetting.Columns.Contains("ExportDiscountToEachItem") Then tmpData.Sale_ExportDiscountToEachProduct = dtConfigSetting.Rows(0)("ExportDiscountToEachItem")
         End If
 
         ' A format left empty, or still Nothing because no row was read, falls back to "0.##".
