@@ -401,10 +401,7 @@ Public Class ExportTRCloudSQL
     Public Shared Function GetExportDocumentAndDetail_OneDocument(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal docID As Integer, ByVal shopID As Integer, _
                                                             ByVal exportDocType As String, ByRef dtDocDetail As DataTable) As DataTable
         Dim sSQL As String
-        Dim docStatus As String
         Dim dt As DataTable
-
-        docStatus = "2"
 
         sSQL = "Select dt.DocumentTypeHeader, d.*, v.*, pl.ProductLevelCode, pl.ProductLevelName " & _
                 "From Document d INNER JOIN DocumentType dt ON d.DocumentTypeID = dt.DocumentTypeID AND " & _
