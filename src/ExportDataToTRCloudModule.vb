@@ -1044,41 +1044,14 @@ Module ExportDataToTRCloudModule
             WriteDataLogFile(clsVariable, "There is " & dtDocNotSend.Rows.Count & " document(s) wait for sending to TR Cloud.", "")
         End If
 
-        Dim isSuccess As Boolean = True
         Dim result As Boolean = True
-        Dim dtDocument, dtDocDetail As DataTable
         Dim i As Integer
         For i = 0 To dtDocNotSend.Rows.Count - 1
-            dtDocDetail = New DataTable
-            dtDocument = ExportTRCloudSQL.GetExportDocumentAndDetail_OneDocument(clsVariable.POSDBUtil, clsVariable.POSConn, CInt(dtDocNotSend.Rows(i).Item("DocumentID")), CInt(dtDocNotSend.Rows(i).Item("ShopID")), docType, dtDocDetail)
-
-            Select Case exportForDocType
-                Case ExportDataDocumentTypeEnum.PO
-                    If clsVariable.ConfigData.ExportDataPOType = ExportDataPOTypeEnum.PO Then
-                        isSuccess = ExportPODataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
-                    Else
-                        isSuccess = ExportPOExpenseDataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
-                    End If
-
-                    If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
-
-                Case ExportDataDocumentTypeEnum.DRO
-                    isSuccess = ExportDRODataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
-                    If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
-                Case ExportDataDocumentTypeEnum.Transfer, ExportDataDocumentTypeEnum.ROTransfer
-                    isSuccess = ExportTransferOrROTransferDocumentDataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, exportForDocType, resultText)
-                    If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
-                Case ExportDataDocumentTypeEnum.TransferStock
-                    isSuccess = ExportTransferStockDocumentDataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText)
-                    If isSuccess = False Then resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
-                Case Else
-                    If ExportPODataToTRCloudProcess(clsVariable, dtDocument, dtDocDetail, resultText) = False Then
-                        resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
-                        isSuccess = False
-                    End If
-            End Select
-            ' A failed document makes the whole call fail, even when a later one is sent.
-            If isSuccess = False Then result = False
+            If ExportDocumentData_OneDocument(clsVariable, exportForDocType, CInt(dtDocNotSend.Rows(i).Item("DocumentID")), CInt(dtDocNotSend.Rows(i).Item("ShopID")), resultText) = False Then
+                resultText = "CalculateDataForExportForDocumentNotSendToTRCloud Failed : " & resultText
+                ' A failed document makes the whole call fail, even when a later one is sent.
+                result = False
+            End If
         Next
         Return result
 
